@@ -204,7 +204,7 @@ Partial Public Class pelsazoF
             End If
 
             ' once per hour tasks
-            Dim h As Integer = CInt(Strings.Left(s2, 2))
+            Dim h As Integer = CInt(Microsoft.VisualBasic.Left(s2, 2))
 
             ' Only the current hour's flag stays set. The block runs on the first tick of each new
             ' hour and on the first tick after start. Example: at 14:00:03 ftasks(14) is False, so

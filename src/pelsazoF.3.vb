@@ -571,7 +571,7 @@ ErrExit:
     Dim sDbMsg As String = ""
 
     If els4db1 IsNot Nothing Then
-      els4db1.els4_DisconnectQuadalin(sDbMsg)
+      els4db1.els4_DisconnectDomtronic(sDbMsg)
       els4db1.itt4_DisconnectDOMITTDBA(sDbMsg)
       els4db1 = Nothing
     End If

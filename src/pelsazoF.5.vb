@@ -10,7 +10,6 @@ Imports Microsoft.Win32
 Partial Public Class pelsazoF
     Inherits System.Windows.Forms.Form
 #Region "Declarations"
-    Private Const ALIVE_INTERVAL_5 As Int32 = 5000
     '
 
     '

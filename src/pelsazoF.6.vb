@@ -246,7 +246,7 @@ Partial Public Class pelsazoF
                         If tb3 <> PELSAZO_SNr Then
                             errmsg = "SNR"
                         Else
-                            tb4 = CByte(Abs(CInt(EventMode)) + Abs(CInt(DeviceConOk)) * 2 + Abs(CInt(PSrvConOk)) * 4)
+                            tb4 = CByte(Math.Abs(CInt(EventMode)) + Math.Abs(CInt(DeviceConOk)) * 2 + Math.Abs(CInt(PSrvConOk)) * 4)
                             resp = "a" & PELSAZO_TypSNr5 & Chr(tb4)
                             TcpSendReturnData(tcpSocket, resp)
                             Exit Function
@@ -275,7 +275,7 @@ Partial Public Class pelsazoF
                                 End If
                                 InactiveDeviceCount = 0
                                 EventMode = (tb1 = 1)
-                                WriteIniString(ITT_Inifile, "Settings", "EventMode", CStr(Abs(CInt(EventMode))))
+                                WriteIniString(ITT_Inifile, "Settings", "EventMode", CStr(Math.Abs(CInt(EventMode))))
                                 resp = "b" & PELSAZO_TypSNr5 & Chr(tb1)
                                 TcpSendReturnData(tcpSocket, resp)
                                 Exit Function

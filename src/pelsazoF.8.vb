@@ -175,8 +175,8 @@ CHK_NEXT_STAMM:
     LockStatus = values(1, 5)
     ' Only the first 19 characters are kept; later code reads chars 1-10 as the date and chars
     ' 12-16 as the time.
-    ValidFrom = Strings.Left(values(1, 6), 19)
-    ValidTo = Strings.Left(values(1, 7), 19)
+    ValidFrom = Microsoft.VisualBasic.Left(values(1, 6), 19)
+    ValidTo = Microsoft.VisualBasic.Left(values(1, 7), 19)
     xAentFeld = valI(values(1, 8))
     ' A non-empty ITT_ST_T1 counts as programming required.
     ProgRequired = (values(1, 9) <> "")

@@ -64,7 +64,7 @@ Public Class touchscreenF
                 ' Characters 1..8 hold the duration, 9..10 the font height, and the rest is the
                 ' text, as built by SetInfoLabel.
                 xpara2 = CStr(xpara)
-                xDurationTime = valHexStrI(Strings.Left(xpara2, 8))
+                xDurationTime = valHexStrI(Microsoft.VisualBasic.Left(xpara2, 8))
                 xFontHeight = valHexStrI(Mid(xpara2, 9, 2))
                 xInfoText = Mid(xpara2, 11)
 
