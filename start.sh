@@ -1,0 +1,50 @@
+#!/usr/bin/env bash
+# Starts PELSAZO the way its users start it: ./start.sh [/DEBUGMODE] [/WINDOWMODE]
+# Builds the solution, starts PostgreSQL and loads the databases once (db-setup.sh), makes the
+# pseudo-terminal pairs for COM A and COM B, starts the device stand-in and the peripheral-server
+# stand-in, and runs the program under Mono from a folder whose whole path is in lower case
+# ($PELSAZO_DIR, default /var/tmp/pelsazo). Without a display it starts Xvfb on :99.
+set -euo pipefail
+HERE="$(cd "$(dirname "$0")" && pwd)"
+RUN="${PELSAZO_DIR:-/var/tmp/pelsazo}"
+[ "$RUN" = "${RUN,,}" ] || { echo "start.sh: PELSAZO_DIR must be in lower case" >&2; exit 1; }
+
+dotnet build "$HERE/PELSAZO.sln" -nologo -v q >/dev/null
+"$HERE/db-setup.sh"
+
+mkdir -p "$RUN/stubs"
+OUT="$HERE/src/bin/Debug/net48"
+for f in "$OUT"/*; do
+    case "$(basename "$f")" in pelsazo.ini) [ -e "$RUN/pelsazo.ini" ] || cp "$f" "$RUN/";; *) cp -r "$f" "$RUN/";; esac
+done
+cp "$HERE"/stubs/device/bin/Debug/net48/* "$HERE"/stubs/psrv/bin/Debug/net48/* "$RUN/stubs/"
+
+alive() { [ -f "$RUN/$1.pid" ] && kill -0 "$(cat "$RUN/$1.pid")" 2>/dev/null; }
+ini() { sed -n "s/^$1=\(.*\)\r\?$/\1/p" "$RUN/pelsazo.ini" | head -1 | tr -d '\r'; }
+COMA="$(ini DeviceComA)"; COMB="$(ini DeviceComB)"
+
+if ! alive socat; then
+    socat pty,raw,echo=0,link="$RUN/comA" pty,raw,echo=0,link="$RUN/devA" &
+    echo $! > "$RUN/socat.pid"
+    socat pty,raw,echo=0,link="$RUN/comB" pty,raw,echo=0,link="$RUN/devB" &
+    echo $! >> "$RUN/socat.pid"
+    sleep 1
+fi
+if ! alive device; then
+    [ -p "$RUN/device.in" ] || mkfifo "$RUN/device.in"
+    nohup mono "$RUN/stubs/device.exe" "$RUN/devA" "$RUN/devB" "$RUN/device.in" </dev/null >"$RUN/device.log" 2>&1 &
+    echo $! > "$RUN/device.pid"
+fi
+if ! alive psrv; then
+    nohup mono "$RUN/stubs/psrv.exe" "$(ini PSrv_Port)" --ini "$RUN/pelsazo.ini" </dev/null >"$RUN/psrv.log" 2>&1 &
+    echo $! > "$RUN/psrv.pid"
+fi
+if [ -z "${DISPLAY:-}" ]; then
+    export DISPLAY=:99
+    pgrep -f "Xvfb :99" >/dev/null || { Xvfb :99 -screen 0 1280x1024x24 >/dev/null 2>&1 & sleep 1; }
+fi
+
+export MONO_IOMAP=all
+export "XCOMM_PORT${COMA:-1}=$RUN/comA" "XCOMM_PORT${COMB:-2}=$RUN/comB"
+cd "$RUN"
+exec mono "$RUN/pelsazo.exe" "$@"
