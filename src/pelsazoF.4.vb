@@ -219,6 +219,10 @@ Partial Public Class pelsazoF
         Dim p As String
         Dim scrGom As Rectangle
         Dim sWidth As Integer
+        Static LoadDone As Boolean
+        ' Under Mono, ShowInTaskbar below recreates the window handle, which raises Load again.
+        If LoadDone Then Exit Sub
+        LoadDone = True
         ' The language dialog appears only while no key is stored. Cancel ends the process with
         ' exit code 1.
         If AESKey32 = "" Then
