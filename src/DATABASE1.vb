@@ -168,23 +168,48 @@ Module DATABASE1
     ''' else the weekday. Returned as Wochentag: 1 to 7 Monday to Sunday, 8 to 11 special types.
     ''' </summary>
     Private Function Get_Wochentag(ByVal Datum As Date, ByVal OdbcCon As clsOdbc4, ByRef ErrFlag As Boolean, ByRef ErrMsg As String) As Integer
-        Dim sDatum, sWhere As String
-        Dim fn As Integer
+        Dim sDatum As String = DateToDateTimeDB(Datum).Substring(0, 10)
+        Dim rows(,) As String = Nothing
+        Dim i, fn As Integer
 
-        sDatum = OdbcCon.Convert_DateTime(DateToDateTimeDB(Datum))
-        sWhere = "where Datum=" & sDatum
-        If OdbcCon.ODBC_Get_Count("quadalin.Feiertage", sWhere, 0, ErrFlag, ErrMsg) > 0 Then
-            fn = OdbcCon.ODBC_Get_Result("quadalin.Feiertage", "Funktion", sWhere, ErrFlag, ErrMsg)
-            If fn < 1 OrElse fn > 4 Then fn = 1
-            Return 7 + fn
+        If Read_AllRows("quadalin.Feiertage", "Datum,Funktion", 2, OdbcCon, rows, ErrFlag, ErrMsg) Then
+            For i = 1 To rows.GetUpperBound(0)
+                If Microsoft.VisualBasic.Left(rows(i, 1), 10) = sDatum Then
+                    fn = CInt(Val(rows(i, 2)))
+                    If fn < 1 OrElse fn > 4 Then fn = 1
+                    Return 7 + fn
+                End If
+            Next
         End If
         If ErrFlag Then Return 0
 
-        sWhere = "where DatumVon<=" & sDatum & " and DatumBis>=" & sDatum
-        If OdbcCon.ODBC_Get_Count("quadalin.Ferientage", sWhere, 0, ErrFlag, ErrMsg) > 0 Then Return 11
+        If Read_AllRows("quadalin.Ferientage", "DatumVon,DatumBis", 2, OdbcCon, rows, ErrFlag, ErrMsg) Then
+            For i = 1 To rows.GetUpperBound(0)
+                If Microsoft.VisualBasic.Left(rows(i, 1), 10) <= sDatum AndAlso Microsoft.VisualBasic.Left(rows(i, 2), 10) >= sDatum Then Return 11
+            Next
+        End If
         If ErrFlag Then Return 0
 
         Return Weekday(Datum, FirstDayOfWeek.Monday)
+    End Function
+
+    ''' <summary>
+    ''' Every row of a small table, filled from index 1 as ODBC_ReadXRowsXFields fills it.
+    ''' </summary>
+    Private Function Read_AllRows(ByVal Table As String, ByVal Fields As String, ByVal FieldCnt As Integer, ByVal OdbcCon As clsOdbc4,
+                                  ByRef rows(,) As String, ByRef ErrFlag As Boolean, ByRef ErrMsg As String) As Boolean
+        Dim n, RecordCnt As Integer
+        Dim NoMoreData As Boolean
+
+        n = OdbcCon.ODBC_Get_Count(Table, "", 0, ErrFlag, ErrMsg)
+        If ErrFlag Then Return False
+        ReDim rows(n, FieldCnt)
+        If n = 0 Then Return True
+        If Not OdbcCon.ODBC_ReadXRowsXFields(Table, Fields, "", "", FieldCnt, n, rows, 0, RecordCnt, NoMoreData, ErrMsg, 0, 0) Then
+            ErrFlag = True
+            Return False
+        End If
+        Return True
     End Function
 
     ''' <summary>
