@@ -54,7 +54,7 @@ ErrHandler:
 
     End Function
 
-    Public Function ChangeIP(ByVal sOldIP As String, ByVal sNewIP As String, ByVal sSubNetMask As String, ByVal sGateway As String, ByRef RebootRequired As Boolean, ByRef ErrDesc As String) As Boolean
+    Public Function ChangeIP(ByRef sOldIP As String, ByVal sNewIP As String, ByVal sSubNetMask As String, ByVal sGateway As String, ByRef RebootRequired As Boolean, ByRef ErrDesc As String) As Boolean
 
         On Error GoTo ErrHandler
         Dim objWMIService As Object
@@ -97,8 +97,8 @@ ErrHandler:
                     If sNewIP <> sOldIP Then
                         CmdOK = objItem.EnableStatic(aNewIP, aSubNet)
                         ' EnableStatic returns 0 on success without reboot, and updating sOldIP
-                        ' lets the gateway step below run. A return of 1 (reboot needed) skips
-                        ' that step.
+                        ' (ByRef, so the caller sees the new address) lets the gateway step below
+                        ' run. A return of 1 (reboot needed) skips that step.
                         If CmdOK = 0 Then sOldIP = sNewIP
                     End If
 

@@ -183,9 +183,9 @@ Partial Public Class pelsazoF
                                 resp = "P" & PELSAZO_TypSNr5 & Chr(My.Application.Info.Version.Major And 255) & Chr(My.Application.Info.Version.Minor And 255)
                                 tmpIP_Mask = IPF.IpToString4Hex(IP_SubnetMask)
                                 tmpIP_Gtw = IPF.IpToString4Hex(IP_Gateway)
-                                tmpIP_Add = Hex2StringToString(tmpIP_Mask)
+                                tmpIP_Add = Hex2StringToString(IPF.IpToString4Hex(IP_Address))
                                 tmpIP_Gtw = Hex2StringToString(tmpIP_Gtw)
-                                resp = resp & tmpIP_Add & tmpIP_Gtw & "00000000000"
+                                resp = resp & tmpIP_Add & Hex2StringToString(tmpIP_Mask) & tmpIP_Gtw & "00000000000"
                                 TcpSendReturnData(tcpSocket, resp)
                                 Exit Function
                             Else
@@ -607,7 +607,7 @@ Partial Public Class pelsazoF
                                 tmpPSrvIPData = s
                                 tmpdata = Chr(tmpc(7))
                                 For i = 8 To addlen
-                                    tmpdata = tmpdata & Chr(tmpc(i))
+                                    tmpdata = tmpdata & Mid(tmpByt1, i, 1)
                                 Next i
                                 resp = "q" & PELSAZO_TypSNr5 & tmpdata
                                 TcpSendReturnData(tcpSocket, resp)
