@@ -1487,7 +1487,8 @@ weiter:
         End If
 
         ' SetValidTo(FixDate) is read as hex pairs: characters 1–2 select the mode, the following
-        ' characters carry its parameter, and characters 7–8 a flag byte.
+        ' characters carry its parameter, and characters 7–8 a flag byte. Types above 4 use entry 0.
+        If FixDate > 4 Then FixDate = 0
         rc = valHexStrB(Mid(SetValidTo(FixDate), 1, 2))
         Select Case rc
             Case 3
@@ -1521,9 +1522,6 @@ weiter:
         If aDate > Datum_bis_dDate Then
             aDate = Datum_bis_dDate
         Else
-            ' FixDate values above 4 fall back to 0 for the flag lookup only; the mode above used
-            ' the value as given.
-            If FixDate > 4 Then FixDate = 0
             rc = valHexStrB(Mid(SetValidTo(FixDate), 7, 2))
             ' With bit 0 of the flag clear and a full date in xrecord(0), an end date already
             ' programmed later than the new one is kept.
@@ -2327,6 +2325,8 @@ ErrorTerminate:
         ElseIf DO_VERIFY_CHANGES_ONLY Then
             DebugMsg = AddByCrLfTS(DebugMsg, "Started verify: Changed transponders...")
             Datum_von_MSSQL = DateToDateTimeDB(Now)
+            ' The mode number 2 is no cursor: the change check starts before the first person.
+            StammNr = 0
         ElseIf DO_VERIFY_GUELTIG_BIS Then
             DebugMsg = AddByCrLfTS(DebugMsg, "Started verify: TrsProgDates...")
             DbError = Update_TrsProgDates(DebugMsg)
@@ -2723,9 +2723,9 @@ ErrorTerminate:
                 End If
             End If
 
-            If ElsCheckAll = True Then
+            If ElsCheckAll = True AndAlso Not DO_VERIFY_NEXT_ONLY Then
                 ' During a full check, ITT_Stamms rows between the previous and this StammNr have
-                ' no ELS person and are deleted.
+                ' no ELS person and are deleted; a single lookup deletes nothing.
                 If StammMaxStammNr + 1 < StammNr Then
                     w_field = "delete from domtronic.ITT_Stamms"
                     w_field = w_field & " where StammNr > " & StammMaxStammNr
@@ -2793,9 +2793,9 @@ ErrorTerminate:
             End If
 
             ' In single-transponder mode StammNr keeps the number found. It becomes -1 only when
-            ' nothing was found or the number found is 1.
+            ' nothing was found.
             If DO_VERIFY_NEXT_ONLY = True Then
-                If StammNr = 1 Then
+                If RecordCnt = 0 Then
                     StammNr = -1
                 End If
             Else
