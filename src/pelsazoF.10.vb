@@ -378,6 +378,9 @@ ErrorHandling02:
 ReceiveError2:
         ' And &HFFFF keeps the low 16 bits of the error number, e.g. &H80070005 becomes 5.
         AddToRtb2(using2S("ComReceiveThread2 - Error: # - #", Err.Number And &HFFFF, Err.Description), Color.Red, True)
+        ' An abort (the program closing its ports) ends the thread; Mono, unlike .NET, does not
+        ' raise it again when the handler resumes.
+        If TypeOf Err.GetException() Is ThreadAbortException Then Exit Sub
         xWait0 = 1000
         xError = True
         '*****************

@@ -76,8 +76,9 @@ Partial Public Class pelsazoF
 
   Private Sub AddToInfoLabel(ByVal txt As String, ByVal xduration As Integer, Optional ByVal FontHeight As Integer = 24)
     If Not CancelProgram Then
-      ' Called from worker threads, so the update is marshalled to the UI thread.
-      If txt2.InvokeRequired Then
+      ' Called from worker threads, so the update is marshalled to the UI thread. The form is
+      ' asked: under Mono the hidden txt2 has no window handle and never reports InvokeRequired.
+      If Me.InvokeRequired Then
         Dim d As New AddTxt2Callback(AddressOf AddToInfoLabel)
         Me.Invoke(d, New Object() {txt, xduration, FontHeight})
       Else
@@ -89,7 +90,7 @@ Partial Public Class pelsazoF
 
   Private Sub AddToMiddleLabel(ByVal txt As String, ByVal xduration As Integer, ByVal DisplayProgressBar As Boolean, ByVal xColor As System.Drawing.Color)
     If Not CancelProgram Then
-      If txt3.InvokeRequired Then
+      If Me.InvokeRequired Then
         Dim d As New AddTxt3Callback(AddressOf AddToMiddleLabel)
         Me.Invoke(d, New Object() {txt, xduration, DisplayProgressBar, xColor})
       Else

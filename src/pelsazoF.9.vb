@@ -106,7 +106,7 @@ Partial Public Class pelsazoF
             If u = 0 Then
                 RecvStat1 = valHexStrB(Mid(ITT_Retinfo, 1, 2))
                 RecvStat2 = valHexStrB(Mid(ITT_Retinfo, 9, 2))
-                If (RecvStat2 And &H80) > 0 Then CheckForMsg = 2
+                If (RecvStat2 And &H80) > 0 Or TempEventDataExists Then CheckForMsg = 2
                 If DoEventCmdAnyway Then
                     If CheckForMsg = 0 Then CheckForMsg = 2
                 End If
@@ -152,7 +152,7 @@ Partial Public Class pelsazoF
                         cmdbuflen = Len(TempEventDataHex)
                         If cmdbuflen > 0 Then
                             DeleteFileData(eventfile_name)
-                            If (cmdbuflen Mod 10 <> 0) Then
+                            If (cmdbuflen Mod 20 <> 0) Then
                                 TempEventDataHex = ""
                                 cmdbuflen = 0
                             End If
