@@ -18,6 +18,10 @@ for f in "$OUT"/*; do
     case "$(basename "$f")" in pelsazo.ini) [ -e "$RUN/pelsazo.ini" ] || cp "$f" "$RUN/";; *) cp -r "$f" "$RUN/";; esac
 done
 cp "$HERE"/stubs/device/bin/Debug/net48/* "$HERE"/stubs/psrv/bin/Debug/net48/* "$RUN/stubs/"
+# The Notepad stand-in goes where the program's Shell finds it: executable, in the program folder
+# (the working directory), under both names the program calls it by.
+install -m 755 "$HERE/stubs/notepad/bin/Debug/net48/notepad.exe" "$RUN/"
+ln -sf notepad.exe "$RUN/Notepad.exe"
 
 alive() { [ -f "$RUN/$1.pid" ] && kill -0 "$(cat "$RUN/$1.pid")" 2>/dev/null; }
 ini() { sed -n "s/^$1=\(.*\)\r\?$/\1/p" "$RUN/pelsazo.ini" | head -1 | tr -d '\r'; }

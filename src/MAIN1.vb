@@ -21,6 +21,11 @@ Module MAIN1
             Process.Start(Application.ExecutablePath, Command())
         End If
 
+        ' At the end of Main, Mono aborts the background threads and waits for them to end, but
+        ' ComReceiveThread2's error handler can catch the abort and poll on, and the process then
+        ' never ends. Environment.Exit ends it, as Windows ends background threads.
+        Environment.Exit(0)
+
     End Sub
 
     Private Sub NetworkAvailabilityChanged(ByVal sender As Object, _

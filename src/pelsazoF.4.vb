@@ -297,9 +297,14 @@ Partial Public Class pelsazoF
             End If
         Else
             ' Outside debug mode the form is moved off the right edge of the screen and kept out
-            ' of the taskbar, so it runs unseen.
+            ' of the taskbar, so it runs unseen. Under Mono the new window that ShowInTaskbar makes
+            ' starts at the default place, and made during Load it leaves the old one on the
+            ' screen, so that is done once Load is over.
             Me.Left = My.Computer.Screen.WorkingArea.Right + 100
-            Me.ShowInTaskbar = False
+            Me.BeginInvoke(Sub()
+                               Me.ShowInTaskbar = False
+                               Me.Left = My.Computer.Screen.WorkingArea.Right + 100
+                           End Sub)
         End If
 
         '########################
