@@ -266,9 +266,9 @@ x0:     If v = "" Or v = "&H" Then Resume x1
         ' The short sleep keeps the loop from spinning at full CPU. Each call takes at least about
         ' a millisecond.
         System.Threading.Thread.Sleep(1)
-        ' Only a thread with a message loop has events of its own; under Mono a worker thread would
-        ' take the UI thread's.
-        If System.Windows.Forms.Application.MessageLoop Then System.Windows.Forms.Application.DoEvents()
+        ' Only the UI thread (STA, as Sub Main starts it) has events of its own; under Mono a worker
+        ' thread would take the UI thread's.
+        If System.Threading.Thread.CurrentThread.GetApartmentState() = System.Threading.ApartmentState.STA Then System.Windows.Forms.Application.DoEvents()
         System.Threading.Thread.Sleep(0)
     End Sub
 

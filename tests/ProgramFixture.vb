@@ -85,9 +85,11 @@ Public Class ProgramFixture
         Return p
     End Function
 
-    ''' <summary>Runs f on the form's UI thread.</summary>
+    ''' <summary>Runs f on the form's UI thread; fails when the UI thread does not get to it in a minute.</summary>
     Public Function OnUi(Of T)(ByVal f As Func(Of T)) As T
-        Return CType(Form.Invoke(f), T)
+        Dim r As IAsyncResult = Form.BeginInvoke(f)
+        If Not r.AsyncWaitHandle.WaitOne(60000) Then Throw New TimeoutException("The UI thread is blocked.")
+        Return CType(Form.EndInvoke(r), T)
     End Function
 
     ''' <summary>A private field of the running pelsazoF.</summary>

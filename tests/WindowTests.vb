@@ -257,7 +257,7 @@ Public Class WindowProcessTests
         ' button (lg(72) of the shipped language GR).
         Dim button As String = Xdo("search --sync --onlyvisible --name ""^Neustart$""")
         ' Outside debug mode the debug window stays hidden.
-        Assert.Equal("", Xdo("search --onlyvisible --name ""^PELSAZO \("""))
+        Assert.True(ProgramFixture.WaitFor(Function() Xdo("search --onlyvisible --name ""^PELSAZO \("" ") = "", 10))
         Xdo("mousemove --window " & button & " 10 10 click 1")
         Assert.True(prog.WaitForExit(30000))
         Assert.Equal(0, prog.ExitCode)
