@@ -23,11 +23,13 @@ cp "$HERE"/stubs/device/bin/Debug/net48/* "$HERE"/stubs/psrv/bin/Debug/net48/* "
 install -m 755 "$HERE/stubs/notepad/bin/Debug/net48/notepad.exe" "$RUN/"
 ln -sf notepad.exe "$RUN/Notepad.exe"
 
-alive() { [ -f "$RUN/$1.pid" ] && kill -0 "$(cat "$RUN/$1.pid")" 2>/dev/null; }
+alive() { [ -f "$RUN/$1.pid" ] || return 1; for p in $(cat "$RUN/$1.pid"); do kill -0 "$p" 2>/dev/null || return 1; done; }
 ini() { sed -n "s/^$1=\(.*\)\r\?$/\1/p" "$RUN/pelsazo.ini" | head -1 | tr -d '\r'; }
 COMA="$(ini DeviceComA)"; COMB="$(ini DeviceComB)"
 
 if ! alive socat; then
+    # A pair ends when the program closes its end; a new pair needs a device stand-in that opens it.
+    for f in socat device; do kill $(cat "$RUN/$f.pid" 2>/dev/null) 2>/dev/null || true; rm -f "$RUN/$f.pid"; done
     socat pty,raw,echo=0,link="$RUN/comA" pty,raw,echo=0,link="$RUN/devA" &
     echo $! > "$RUN/socat.pid"
     socat pty,raw,echo=0,link="$RUN/comB" pty,raw,echo=0,link="$RUN/devB" &
