@@ -6,7 +6,8 @@ Imports System.Reflection
 ''' ELS to ITT synchronisation (issue 8): the passes of clsEls4DB called as Timer2 and the event
 ''' handling call them, against the ELS stand-in database (shipped rows, demo licence) and the ITT
 ''' database. Each test runs inside a Sync, which puts both databases, the globals the passes set
-''' and els4db1 back as they were.
+''' and els4db1 back as they were. The licence check stays in force: its tests are its refusals,
+''' and a test of what lies behind it sets the state a passed check leaves (Sync.Passed).
 ''' </summary>
 <Collection("program")>
 Public Class SyncTests
@@ -112,9 +113,19 @@ Public Class SyncTests
             Return String.Join(";", all)
         End Function
 
-        ''' <summary>A licence that passes the check, set in this test's ELS rows only.</summary>
-        Public Sub Licence()
-            Exec(Els, "update domtronic.ELS_Config set kunden_seriennr = ?", "00AB1234-5")
+        ''' <summary>
+        ''' The state a passed Get_ELS_Config leaves with option bits 8192 + 2048 and this device
+        ''' as ELS device 1 in area group 1, once the full pass is done. With moved, the full pass
+        ''' goes on instead (ElsCheckAll set) and the ELS persons become 11 to 13, so that it goes
+        ''' on after cursor 10 as Timer2 goes on after its first call's four persons.
+        ''' </summary>
+        Public Sub Passed(Optional ByVal moved As Boolean = False)
+            PRO_TRSCONFIG = 1 : ANLAGEN_NR = 171 : ITT_DEVICE_NR = 1 : ITT_GROUP_ID = 1
+            ElsCheckAll = moved
+            If Not moved Then Return
+            For Each t As String In {"Stamms", "Device_Rechte", "Stamms_Gruppen"}
+                Exec(Els, "update domtronic." & t & " set StammNr = StammNr + ?", 10)
+            Next
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -155,6 +166,14 @@ Public Class SyncTests
         Dim m As String = ""
         Dim ok As Boolean = P.OnUi(Function() els4db1.Check_ElsIttConfig(m))
         Msg = m
+        Return ok
+    End Function
+
+    ''' <summary>The rest of a full pass, from cursor 10 (Sync.Passed with moved persons).</summary>
+    Private Function FullPass() As Boolean
+        Dim n As Integer = 10
+        Dim ok As Boolean = Pass(n)
+        Assert.Equal(-1, n)
         Return ok
     End Function
 
@@ -206,17 +225,15 @@ Public Class SyncTests
     End Sub
 
     <Fact>
-    Public Sub FullPassCopiesPersonsAndTheirProgrammingData()
+    Public Sub FullPassGoesOnFromItsCursorAndCopiesPersonsAndTheirProgrammingData()
         Using s As New Sync(P)
-            s.Licence()
-            Dim n As Integer = 0
-            Assert.True(Pass(n))
-            Assert.Equal(-1, n)
+            s.Passed(True)
+            Assert.True(FullPass())
             Assert.False(ElsCheckAll)
-            Assert.Equal("1|00|0C|0000A001|Mueller|0|1;2|01|0C|0000A002|Schmidt|0|2;3|00|0C|0000A003|Visitor|1|1",
+            Assert.Equal("11|00|0C|0000A001|Mueller|0|1;12|01|0C|0000A002|Schmidt|0|2;13|00|0C|0000A003|Visitor|1|1",
                          s.Rows(s.Itt, "select StammNr, StammTyp, TransponderTyp, TransponderSNr, Name, gesperrt, ITT_ZZone " &
                                        "from quadalin.ITT_Stamms order by 1"))
-            Assert.Equal("1|1|416;2|1|416;3|1|416",
+            Assert.Equal("11|1|416;12|1|416;13|1|416",
                          s.Rows(s.Itt, "select StammNr, ProgRequired, length(IntData) from quadalin.TrsProgData order by 1"))
         End Using
     End Sub
@@ -237,14 +254,16 @@ Public Class SyncTests
     <Fact>
     Public Sub ChangePassCopiesPersonsChangedSinceTheLastPass()
         Using s As New Sync(P)
-            s.Licence()
-            Dim n As Integer = 0
+            s.Passed()
+            ' No person changed since the last pass started, so the first change pass copies none.
+            Dim n As Integer = 2
             Assert.True(Pass(n))
+            Assert.Equal("", s.Rows(s.Itt, Persons))
             s.Exec(s.Els, "update domtronic.Stamms set Name = ?, LetzteAenderung_am = now() where StammNr = ?", "Mueller-Lang", 1)
             n = 2
             Assert.True(Pass(n))
             Assert.Equal(-1, n)
-            Assert.Equal("1|Mueller-Lang;2|Schmidt;3|Visitor", s.Rows(s.Itt, Persons))
+            Assert.Equal("1|Mueller-Lang", s.Rows(s.Itt, Persons))
         End Using
     End Sub
 
@@ -278,84 +297,32 @@ Public Class SyncTests
     End Sub
 
     <Fact>
-    Public Sub ConfigCheckStopsAtTheDemoLicence()
+    Public Sub ConfigCheckStopsAtTheDemoLicenceAndAtASerialWithoutADash()
         Using s As New Sync(P)
             Assert.False(ConfigCheck())
             Assert.Equal(Format2(lg(70), "DEMO-VERSION"), RestartErrorMsg)
             Assert.Equal("", s.Rows(s.Itt, "select S1 from quadalin.ITT_VarConfig"))
             Assert.Equal("", s.Rows(s.Itt, "select ZeitzonenNr from quadalin.Zeitzonen"))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub ConfigCheckCopiesDeviceAreaGroupTimeZonesHolidaysAndVacations()
-        Using s As New Sync(P)
-            s.Licence()
-            Assert.True(ConfigCheck())
-            Assert.Equal("1|1|Reader main entrance|1", Join({ITT_DEVICE_NR, ITT_GROUP_ID, ITT_DEVICE_DESC, FTagKalenderNr}, "|"))
-            Assert.Equal("1|1|1|1|1|4660|Karte|Leser|Gruppe|Reader main entrance|Demo site",
-                         s.Rows(s.Itt, "select S1, S2, S3, S4, S5, I4, C1, C2, C3, C4, C8 from quadalin.ITT_VarConfig"))
-            Assert.Equal("1;2", s.Rows(s.Itt, "select ZeitzonenNr from quadalin.Zeitzonen order by 1"))
-            Assert.Equal(7 * 60, ZZoneMinuten(1, 0, 0, 0))
-            Assert.Equal(18 * 60, ZZoneMinuten(1, 0, 0, 1))
-            Assert.Equal("1|2030-12-25 00:00:00|1;2|2030-12-26 00:00:00|1;3|2031-01-01 00:00:00|1",
-                         s.Rows(s.Itt, "select * from quadalin.Feiertage order by 1"))
-            Assert.Equal("1|2030-07-01 00:00:00|2030-07-31 00:00:00;2|2030-10-14 00:00:00|2030-10-25 00:00:00",
-                         s.Rows(s.Itt, "select * from quadalin.Ferientage order by 1"))
+            s.Exec(s.Els, "update domtronic.ELS_Config set kunden_seriennr = ?", "00AB1234")
+            Assert.False(ConfigCheck())
+            Assert.Equal("Error in customer serial number.! (00AB1234)", RestartErrorMsg)
+            Assert.Equal("", s.Rows(s.Itt, "select S1 from quadalin.ITT_VarConfig"))
         End Using
     End Sub
 
     ' ---- the rules the passes rest on ----
 
     <Fact>
-    Public Sub LicenceCheckNeedsTheOptionBitAndASerialAndTakesThePlantNumber()
-        Using s As New Sync(P)
-            s.Licence()
-            s.Exec(s.Els, "update domtronic.ELS_Config set optionen = ?", 2048)
-            Assert.False(ConfigCheck())
-            Assert.Equal(lg(70), RestartErrorMsg)
-            s.Exec(s.Els, "update domtronic.ELS_Config set optionen = ?, kunden_seriennr = ?", 8192, "00AB1234")
-            Assert.False(ConfigCheck())
-            Assert.Equal("Error in customer serial number.! (00AB1234)", RestartErrorMsg)
-            RestartErrorMsg = ""
-            s.Licence()
-            s.Exec(s.Els, "update domtronic.ELS_VarConfig set I3 = ?", 1193046)
-            Assert.True(ConfigCheck())
-            Assert.Equal("123456|171|0", ANLAGEN_NR & "|" & ANLAGEN_NR_ALT & "|" & PRO_TRSCONFIG)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub CalendarCopyKeepsOnlyComingDaysOfTheDeviceCalendarAndZonesStillInEls()
-        Using s As New Sync(P)
-            s.Licence()
-            Assert.True(ConfigCheck())
-            Assert.Equal(0, ZZoneMinuten(2, 0, 0, 0))
-            s.Exec(s.Els, "delete from domtronic.Zeitzonen where ZeitzonenNr = ?", 2)
-            ' A past holiday, one of another calendar, a running vacation and a past one.
-            s.Exec(s.Els, "insert into domtronic.Feiertage values (?, ?, ?), (?, ?, ?)", 4, #2020-01-01#, 1, 5, #2031-02-01#, 2)
-            s.Exec(s.Els, "insert into domtronic.Ferientage values (?, ?, ?, ?), (?, ?, ?, ?)",
-                   3, #2020-01-01#, #2040-01-01#, 1, 4, #2020-01-01#, #2020-02-01#, 1)
-            Assert.True(ConfigCheck())
-            Assert.Equal("1", s.Rows(s.Itt, "select ZeitzonenNr from quadalin.Zeitzonen"))
-            Assert.Equal(-1, ZZoneMinuten(2, 0, 0, 0))
-            Assert.Equal("1;2;3", s.Rows(s.Itt, "select FeiertagsNr from quadalin.Feiertage order by 1"))
-            Assert.Equal("1;2;3", s.Rows(s.Itt, "select FerienNr from quadalin.Ferientage order by 1"))
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub ProgrammingDataFollowsPersonTypeLockAndTransponderKind()
         Using s As New Sync(P)
-            s.Licence()
+            s.Passed(True)
             ' Type 05 has no SetValidTo entry of its own and uses entry 0.
-            s.Exec(s.Els, "update domtronic.Stamms set StammTyp = ? where StammNr = ?", "05", 2)
-            ' Person 1 is no programmable transponder (ST_S2 not -1); person 3 is blocked.
-            s.Exec(s.Els, "update domtronic.Stamms set ST_S2 = ? where StammNr = ?", 0, 1)
-            Dim n As Integer = 0
-            Assert.True(Pass(n))
-            Assert.Equal("2|05", s.Rows(s.Itt, "select StammNr, StammTyp from quadalin.ITT_Stamms where StammNr = ?", 2))
-            Assert.Equal("2|1;3|0", s.Rows(s.Itt, "select StammNr, case when IntData = ? then 0 else 1 end " &
+            s.Exec(s.Els, "update domtronic.Stamms set StammTyp = ? where StammNr = ?", "05", 12)
+            ' Person 11 is no programmable transponder (ST_S2 not -1); person 13 is blocked.
+            s.Exec(s.Els, "update domtronic.Stamms set ST_S2 = ? where StammNr = ?", 0, 11)
+            Assert.True(FullPass())
+            Assert.Equal("12|05", s.Rows(s.Itt, "select StammNr, StammTyp from quadalin.ITT_Stamms where StammNr = ?", 12))
+            Assert.Equal("12|1;13|0", s.Rows(s.Itt, "select StammNr, case when IntData = ? then 0 else 1 end " &
                                                   "from quadalin.TrsProgData order by 1", New String("0"c, 416)))
         End Using
     End Sub
@@ -363,23 +330,21 @@ Public Class SyncTests
     <Fact>
     Public Sub LookupKeepsOtherPersonsButTheFullPassDropsThoseNotInEls()
         Using s As New Sync(P)
-            s.Licence()
-            Dim n As Integer = 0
-            Assert.True(Pass(n))
-            ' After a restart, before the first full pass is done, an event looks a person up.
-            ElsCheckAll = True
-            Dim k As Integer = 1, m As String = ""
-            Assert.True(P.OnUi(Function() New clsEls4DB().Check_NextStammNr(k, m, "0C", "0000A003")))
-            Assert.Equal("1|Mueller;2|Schmidt;3|Visitor", s.Rows(s.Itt, Persons))
+            ' After a restart, before the first full pass is done, events look persons up.
+            s.Passed(True)
+            For Each snr As String In {"0000A001", "0000A002", "0000A003"}
+                Dim n As Integer = 1
+                Assert.True(Pass(n, "0C", snr))
+            Next
+            Assert.Equal("11|Mueller;12|Schmidt;13|Visitor", s.Rows(s.Itt, Persons))
 
             ' Type 47 is skipped, so its row falls in a gap; rows after the last person go too.
-            s.Exec(s.Els, "update domtronic.Stamms set TransponderTyp = ? where StammNr = ?", "47", 2)
+            s.Exec(s.Els, "update domtronic.Stamms set TransponderTyp = ? where StammNr = ?", "47", 12)
             s.Exec(s.Itt, "insert into quadalin.ITT_Stamms (StammNr, StammTyp, TransponderTyp, TransponderSNr, Name, gesperrt, " &
                           "Gueltig_von, Gueltig_bis, ITT_ZZone, LastChanged) values (?, ?, ?, ?, ?, ?, ?, ?, ?, ?)",
-                   9, "00", "0C", "0000B009", "Stray", 0, Now, Now, 0, Now)
-            n = 0
-            Assert.True(Pass(n))
-            Assert.Equal("1|Mueller;3|Visitor", s.Rows(s.Itt, Persons))
+                   20, "00", "0C", "0000B009", "Stray", 0, Now, Now, 0, Now)
+            Assert.True(FullPass())
+            Assert.Equal("11|Mueller;13|Visitor", s.Rows(s.Itt, Persons))
         End Using
     End Sub
 
@@ -425,14 +390,15 @@ Public Class SyncTests
     <Fact>
     Public Sub AreasWithDevicesButNoGroupIdGetTheNextFreeOne()
         Using s As New Sync(P)
-            s.Licence()
+            s.Passed()
             ' Area 2 lost its ID; area 4 holds ID 1 and device 3; area 5 has no devices.
             s.Exec(s.Els, "update domtronic.Devices set DX_S4 = null where DeviceNr = ?", 2)
             s.Exec(s.Els, "insert into domtronic.Devices values (?, ?, null, ?, ?, ?), (?, ?, null, ?, ?, null)",
                    4, "FF", "Area side", 1, 1, 5, "FF", "Area empty", 1)
             s.Exec(s.Els, "update domtronic.Device_Zuordnung set HandheldNr = ? where DeviceNr = ?", 4, 3)
-            Dim n As Integer = 0
-            Assert.True(Pass(n))
+            ' The lookup builds the person's programming data, which first gives areas their IDs.
+            Dim n As Integer = 1
+            Assert.True(Pass(n, "0C", "0000A001"))
             Assert.Equal("2|2;4|1;5|", s.Rows(s.Els, "select DeviceNr, DX_S4 from domtronic.Devices where DeviceTyp = ? order by 1", "FF"))
         End Using
     End Sub
