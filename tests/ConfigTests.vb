@@ -41,10 +41,10 @@ Public Class ConfigTests
         Try
             Dim req As String = Pz("P", Ip4(ip) & Ip4("255.255.0.0") & Ip4(gw))
             Assert.Equal("p" & Mid(req, 2), Udp(req))
-            Assert.True(ProgramFixture.WaitFor(Function() P.Ini("IP_Address") = ip, 5))
-            Assert.Equal({"255.255.0.0", gw}, {P.Ini("IP_SubnetMask"), P.Ini("IP_Gateway")})
+            ' IP_Address4 is set after the three ini lines are written.
+            Assert.True(ProgramFixture.WaitFor(Function() IP_Address4 = Ip4(ip), 5))
+            Assert.Equal({ip, "255.255.0.0", gw}, {P.Ini("IP_Address"), P.Ini("IP_SubnetMask"), P.Ini("IP_Gateway")})
             Assert.Equal(ip, LocalHostIP)
-            Assert.Equal(Ip4(ip), IP_Address4)
             Dim mask As String = "", g As String = "", mac As String = ""
             GetIPData(ip, mask, g, mac, "")
             Assert.Equal("255.255.0.0", mask)
