@@ -42,7 +42,7 @@ Module ENUMWIN1
 					' case, or continue with one of the two server suffixes. Otherwise any title
 					' containing the caption matches.
 					If ProcID = 1111 Then
-						If (i = 1 And l = Clen) OrElse (VB.Mid(sString, Clen + 1, 27) = " - Adaptive Server Anywhere") OrElse (VB.Mid(sString, Clen + 1, 15) = " - SQL Anywhere") Then
+						If i = 1 AndAlso (l = Clen OrElse (VB.Mid(sString, Clen + 1, 27) = " - Adaptive Server Anywhere") OrElse (VB.Mid(sString, Clen + 1, 15) = " - SQL Anywhere")) Then
 							WindowHWnd = hwnd
 							Exit Function
 						End If

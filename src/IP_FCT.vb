@@ -99,7 +99,7 @@ lblANIp_Ehl:
 				Exit Function
 			End If
 			
-			If Not IsNumeric(cc) Then
+			If cc Like "*[!0-9]*" OrElse CInt(cc) > 255 Then
 				Exit Function
 			End If
 		Next i

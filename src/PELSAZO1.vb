@@ -1311,8 +1311,8 @@ IoErrorHandler:
                     If Not FindWindowByEnum(sb, 0&, True) Then
                         If X1 = 0 Then
                             sb = Trim(Mid(sc, 10))
-                        ElseIf (X1 - 10) < 15 Then
-                            ITT_DB_SERV = ""
+                        ElseIf (X1 - 10) < 1 Then
+                            sb = ""
                         Else
                             sb = Trim(Mid(sc, 10, X1 - 10))
                         End If

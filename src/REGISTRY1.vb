@@ -41,8 +41,7 @@ Module REGISTRY1
         'Open the specified key
 
         KeyVal = ""
-        ' KEY_ALL_ACCESS makes the open fail where the caller may read the key but not write it.
-        RC = RegOpenKeyEx(KeyRoot, KeyName, 0, KEY_ALL_ACCESS, hDepositObject)
+        RC = RegOpenKeyEx(KeyRoot, KeyName, 0, KEY_QUERY_VALUE, hDepositObject)
         If RC Then GoTo GetKeyError 'Handle Errors
 
         ' The size goes in and comes out. 1024 bytes are offered, and a larger value makes the
@@ -55,7 +54,7 @@ Module REGISTRY1
         'Retrieve The Key's Value
         If KeyValType = REG_SZ Then 'Search Data Types
             'String Return Value, Convert to VB-string and take away the Return value
-            If Asc(Mid(tmpVal, KeyValSize, 1)) = 0 Then
+            If KeyValSize > 0 AndAlso Asc(Mid(tmpVal, KeyValSize, 1)) = 0 Then
                 tmpVal = Left(tmpVal, KeyValSize - 1)
             Else
                 tmpVal = Left(tmpVal, KeyValSize)

@@ -120,13 +120,15 @@ Module USINGX
                 If i4 <> i3 Then Exit For
                 i2 = i2 + 1
             Next i3
+            ' A run that ends the template has no second run after it.
+            If i3 > Len(u) Then i4 = 0
             i3 = Len(LTrim(Str(p1)))
             If i3 > i2 Then
                 Dim l As Integer
                 l = i3 - i2
                 ' Shifts the second placeholder's position by the inserted spaces so it still
                 ' points into r.
-                i4 = i4 + l
+                If i4 > 0 Then i4 = i4 + l
                 temp = r
                 r = Mid(temp, 1, i1 - 1) & Space(l) & Mid(temp, i1)
                 i2 = i3
@@ -191,11 +193,13 @@ Module USINGX
                 If i4 <> i3 Then Exit For
                 i2 = i2 + 1
             Next i3
+            ' A run that ends the template has no second run after it.
+            If i3 > Len(u) Then i4 = 0
             i3 = Len(p1)
             If i3 > i2 Then
                 Dim l As Integer
                 l = i3 - i2
-                i4 = i4 + l
+                If i4 > 0 Then i4 = i4 + l
                 temp = r
                 r = Mid(temp, 1, i1 - 1) & Space(l) & Mid(temp, i1)
                 i2 = i3

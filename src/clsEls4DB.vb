@@ -1273,6 +1273,7 @@ skipLoop:
                                                        0,
                                                        DbError,
                                                        DebugMsg)
+                    If DbError = True Then Return 0
                     ' An area with no devices of the listed types gives up its ID at once,
                     ' committed, and does not count as used. m_i = 0 lets xfield 0 pass the range
                     ' check; found(0) is never read.

@@ -336,10 +336,13 @@ WaitForComStatusPolling:
             '........................................................................
         End If
 
-        ' Wait for any running request and reply exchange with the lock controller.
+        ' Wait for any running request and reply exchange with the lock controller. Meanwhile the
+        ' flag is down, so that an exchange waiting for this transponder goes first.
         While ComSendReceiveActive
+            PELSAZO1.HandleTrsDataActive = False
             Thread.Sleep(40)
             DoEvents()
+            PELSAZO1.HandleTrsDataActive = True
         End While
 
         Dim AddToDataBase As Boolean = True
@@ -383,6 +386,7 @@ ReceiveError2:
         If TypeOf Err.GetException() Is ThreadAbortException Then Exit Sub
         xWait0 = 1000
         xError = True
+        PELSAZO1.HandleTrsDataActive = False
         '*****************
         Resume ErrorHandling02
         '*****************

@@ -517,8 +517,7 @@ Partial Public Class pelsazoF
                             MsgBox1(msg2, MsgBoxStyle.Exclamation, "")
                         End If
 
-                        If b = False Then DisplayDebugMsg(msg, True)
-                        DisplayDebugMsg(msg, False)
+                        If b = False Then DisplayDebugMsg(msg, True) Else DisplayDebugMsg(msg, False)
 
                         CheckStammNrActive = False
                     End If

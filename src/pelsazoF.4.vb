@@ -119,6 +119,8 @@ Partial Public Class pelsazoF
                 rc = domcom.Send_Command(DeviceTyp, DeviceSNr, "Q", -1, 0, 400, 0, False, False, False, False, False, sData)
                 zz = Err.Number
                 If zz Then
+                    rc = zz
+                    q = "Device communication error: " & rc
                     Exit For
                 End If
                 If DO_DEBUGMODE Then

@@ -596,7 +596,7 @@ Partial Public Class pelsazoF
                                         s = s & Chr(tmpc(i))
                                     Next i
                                     For i = 16 To addlen
-                                        s = s & Chr(tmpd(i - 15))
+                                        s = s & Mid(tmpByt1, i, 1)
                                     Next i
                                 Else
                                     s = CStr(tmpc(9))

@@ -318,8 +318,9 @@ CHK_NEXT_STAMM:
       GoTo CHK_NEXT_STAMM
     End If
     Flg_1 = (values(1, 1) = "1") : IntData = valI(values(1, 2))
-    ' Full write when programming is incomplete, not required, or the password check failed;
-    ' otherwise DO_WRITEALLBLOCKS decides. Flg_2 now means a full write was chosen.
+    ' Full write when the stored row asks for programming, when none is required, or when the
+    ' password check failed; otherwise DO_WRITEALLBLOCKS decides. Flg_2 now means a full write was
+    ' chosen. IntData takes the stored ProgIncomplete, as it took Build_TrsProgData's above.
     Flg_2 = (Flg_1 OrElse ProgRequired = False OrElse objPwdOk = False)
     If Flg_2 = False Then Flg_2 = DO_WRITEALLBLOCKS
     If Flg_2 Then

@@ -333,7 +333,7 @@ ComStatusThread_Error:
             Case Else : GoTo fertig
         End Select
         DataLen = Asc(Mid(udp2Data, 8, 1)) + 10
-        If Len(udp2Data) <> DataLen Then
+        If Len(udp2Data) <> DataLen Or DataLen > 255 Then
             AddToRtb2("Error datalength.!", Color.DarkViolet, False)
             GoTo fertig
         End If

@@ -76,8 +76,8 @@ Public Class touchscreenF
                 TimeoutInfinite = False
 
                 If xDurationTime = -1 Then 'Infinite-Modus
-                    Thread.Sleep(System.Threading.Timeout.Infinite)
                     TimeoutInfinite = True
+                    Thread.Sleep(System.Threading.Timeout.Infinite)
 
                 Else
                     ' Waits in 100 ms steps, so the wait is rounded up: 250 gives 300 ms. Zero or

@@ -77,7 +77,7 @@ Public Class ConfigTests
         Dim backIp As Action = KeepIp()
         Dim ip As String = Near(LocalHostIP, 78), gw As String = Near(LocalHostIP, 254)
         Dim key As String = "0123456789" & Chr(&H80) & Chr(&H9F) & Chr(&HFF) & Chr(0) & "yz"
-        Dim psrv As String = Chr(&H4B) & Chr(&H1) & Chr(0) & "psrv.example.test"
+        Dim psrv As String = Chr(&H4B) & Chr(&H1) & Chr(0) & "psrv.gateway.example.test"
         Dim dev As String = Chr(&H3F) & Chr(&H12) & Chr(&H34) & Chr(&H56) & Chr(&H79) & Chr(1) & Chr(&H42)
         Dim net As String = Ip4(ip) & Ip4("255.255.255.0") & Ip4(gw)
         HoldTimer2(True)
@@ -97,12 +97,12 @@ Public Class ConfigTests
             Dim key32 As String = String.Concat(key.Select(Function(ch) Asc(ch).ToString("X2")))
             Assert.Equal(key32, AES.Decrypt4_32(P.Ini("PELSAZO_Key"), AES.ELS2Key))
             Assert.Equal(key, AESKey16)
-            Assert.Equal({"psrv.example.test", "19201", "12345679", "255.255.255.0", gw},
+            Assert.Equal({"psrv.gateway.example.test", "19201", "12345679", "255.255.255.0", gw},
                          {P.Ini("PSrv_IP_Address"), P.Ini("PSrv_Port"), P.Ini("DeviceSNr"), P.Ini("IP_SubnetMask"), P.Ini("IP_Gateway")})
             Assert.Equal(ip, LocalHostIP)
             Assert.True(ProgramFixture.WaitFor(Function() P.Field("_udpSock1") Is Nothing, 5))
             Assert.Null(Udp("V", 1000))
-            Assert.True(ProgramFixture.WaitFor(Function() P.OnUi(Function() P.Form.stb1.Items(0).Text) = "els4psrv: psrv.example.test:19201", 5))
+            Assert.True(ProgramFixture.WaitFor(Function() P.OnUi(Function() P.Form.stb1.Items(0).Text) = "els4psrv: psrv.gateway.example.test:19201", 5))
             Assert.Equal("acm: 3F.12345679", P.OnUi(Function() P.Form.stb1.Items(4).Text))
         Finally
             back()
@@ -160,6 +160,8 @@ Public Class ConfigTests
                 Assert.Equal(Pz("j", push), c.Ask(Pz("J")))
                 Assert.Equal(Pz("r", Chr(port \ 256) & Chr(port And 255) & Ip4(P.Ini("PSrv_IP_Address"))), c.Ask(Pz("R")))
             End Using
+            ' R's address is taken only from a text of four numbers up to 255.
+            Assert.Equal({True, False, False}, {IPF.IsIpAddr("10.0.0.255"), IPF.IsIpAddr("10.0.0.256"), IPF.IsIpAddr("10.0.0.-1")})
         Finally
             P.SetField("LoggedIn", False)
         End Try
