@@ -313,14 +313,14 @@ x0:     If v = "" Or v = "&H" Then Resume x1
     Function AddChr34(ByVal s As String) As String
         Dim chr34 As String
         If s = "" Then
-            AddChr34 = "" & Chr(34) & Chr(34) & ""
+            AddChr34 = Chr(34) & Chr(34)
         Else
-            If Left(s, 1) <> "" & Chr(34) & "" Then
-                chr34 = "" & Chr(34) & "" & s
+            If Left(s, 1) <> Chr(34) Then
+                chr34 = Chr(34) & s
             Else
                 chr34 = s
             End If
-            If Right(s, 1) <> "" & Chr(34) & "" Then chr34 = chr34 & "" & Chr(34) & ""
+            If Right(s, 1) <> Chr(34) Then chr34 = chr34 & Chr(34)
             AddChr34 = chr34
         End If
 
@@ -337,12 +337,11 @@ x0:     If v = "" Or v = "&H" Then Resume x1
     End Function
 
     Function KartenName(ByVal StammNr As Integer, ByVal KartenNr As String, ByVal StammDesc As String) As String
-        Dim kn As String, Lg_kn As String
+        Dim kn As String
         ' Without a card number, StammNr is shown under the lg(71) label, as in "[label: 42]".
         ' StammDesc, if given, goes in front.
         If KartenNr = "" Then
-            Lg_kn = lg(71)
-            kn = "[" & Lg_kn & ": " & StammNr & "]"
+            kn = "[" & lg(71) & ": " & StammNr & "]"
         Else
             kn = "[" & karte & ": " & KartenNr & "]"
         End If
@@ -356,13 +355,12 @@ x0:     If v = "" Or v = "&H" Then Resume x1
     ' ####  Division 3  ########################################################
 
     Function Extract_DeviceSNr(ByVal idx As Integer, ByVal Buffer() As Byte) As Integer
-        Dim h As String, i As Integer, h8 As String
+        Dim h As String, i As Integer
         h = ""
         ' Reads Buffer(idx) to Buffer(idx + 3), most significant first, so 00 01 02 03 gives
         ' &H00010203 = 66051. idx + 3 must be within Buffer.
         For i = idx To idx + 3
-            h8 = hex0(Buffer(i), 2)
-            h = h & h8
+            h = h & hex0(Buffer(i), 2)
         Next
         Extract_DeviceSNr = valHexStrI(h)
     End Function
@@ -406,15 +404,15 @@ x0:     If v = "" Or v = "&H" Then Resume x1
     Function StringMaxChars(ByVal s As String, ByVal MaxChars As Integer) As String
 
         Const DOTS = 2
-        Dim lager As Integer, s1 As String
-        lager = Len(s)
-        If lager = 0 Then
+        Dim sLen As Integer, s1 As String
+        sLen = Len(s)
+        If sLen = 0 Then
             StringMaxChars = ""
         ElseIf MaxChars < 3 Then
             StringMaxChars = ".."
         Else
-            If lager > MaxChars Then
-                s1 = Mid(s, 1, MaxChars - 2)
+            If sLen > MaxChars Then
+                s1 = Mid(s, 1, MaxChars - DOTS)
                 s1 = s1 & ".."
             Else
                 s1 = s

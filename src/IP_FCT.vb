@@ -143,9 +143,6 @@ lblEnd:
 		Exit Function 'no IP found
 ' A failed lookup returns "".
 lblERR: 
-		Dim nErr As Integer = Err.Number
-		Dim cErr As String = Err.Description
-		
 		Resume lblEnd
 		
 	End Function

@@ -14,7 +14,7 @@ Module LOAD_LG1
 
         lg(0) = "Unused"
 
-        For i = 1 To 96
+        For i = 1 To MAX_SZ
             lg(i) = ""
         Next i
 
@@ -38,7 +38,7 @@ Module LOAD_LG1
                             lg(newakt) = Replace(Mid(txt, 6), """", "", 1, -1, CompareMethod.Text)
                         Else
                             FileClose(FN)
-                            MsgBox1(using1S("Fehler in Datei: #." & "", f) & vbNewLine & using2S("Eintrag: '#=' im Abschnitt: '#' wurde doppelt gefunden.!", str0(newakt, 4), searchs), MsgBoxStyle.Exclamation, "")
+                            MsgBox1(using1S("Fehler in Datei: #.", f) & vbNewLine & using2S("Eintrag: '#=' im Abschnitt: '#' wurde doppelt gefunden.!", str0(newakt, 4), searchs), MsgBoxStyle.Exclamation, "")
                             LoadTextFile = False
                             Exit Function
                         End If
@@ -59,7 +59,7 @@ Module LOAD_LG1
         Else
             For l = 1 To anz
                 If lg(l) = "" Then
-                    MsgBox1(using1S("Fehler in Datei: #." & "", f) & vbNewLine & using2S("Eintrag: '#=' im Abschnitt: '#' wurde nicht gefunden.!", str0(l, 4), searchs), MsgBoxStyle.Exclamation, "")
+                    MsgBox1(using1S("Fehler in Datei: #.", f) & vbNewLine & using2S("Eintrag: '#=' im Abschnitt: '#' wurde nicht gefunden.!", str0(l, 4), searchs), MsgBoxStyle.Exclamation, "")
                     LoadTextFile = False
                     Exit Function
                 End If

@@ -161,7 +161,7 @@ Module PELSAZO1
 
         Dim s As String
         Dim lngErrNum0 As Integer
-        Dim lngErrNumA As String
+        Dim ErrNumHex As String
         Dim ErrDscrptn As String
         Dim ErrSource As String
 
@@ -169,7 +169,7 @@ Module PELSAZO1
         lngErrNum0 = xError.Number And 65535
         ErrDscrptn = xError.Description
         ErrSource = xError.Source
-        lngErrNumA = "0x" & Hex(lngErrNum0)
+        ErrNumHex = "0x" & Hex(lngErrNum0)
 
         ' A numeric or empty Source is not added to the message.
         If ErrSource <> "" AndAlso Not IsNumeric(ErrSource) Then
@@ -179,7 +179,7 @@ Module PELSAZO1
         End If
 
         s = s & vbCrLf & using1S(lg(62), _
-            Format2(lngErrNumA, CStr(lngErrNum0)))
+            Format2(ErrNumHex, CStr(lngErrNum0)))
         s = Format2(s, ErrDscrptn)
 
         BuildErrMsg = s
@@ -460,8 +460,7 @@ IoErrorHandler:
     Public Sub DeleteFileData(ByVal f As String)
 
         Dim fh As Integer
-        ' This local lg hides the module text array, so lg() texts cannot be used in this routine.
-        Dim lg As Integer
+        Dim FileLength As Integer
 
         Dim ErrNum As Integer
         Dim ErrDsc As String
@@ -474,12 +473,12 @@ IoErrorHandler:
         FileOpen(fh, f, OpenMode.Binary, _
                  OpenAccess.Default, OpenShare.Default)
 
-        lg = valI(LOF(fh))
+        FileLength = valI(LOF(fh))
         FileClose(fh)
         fh = 0
 
         ' Opening for Output truncates the file to zero length; an empty file is left untouched.
-        If lg > 0 Then
+        If FileLength > 0 Then
             fh = FreeFile()
             FileOpen(fh, f, OpenMode.Output, OpenAccess.Default, _
                      OpenShare.Default)
@@ -517,7 +516,7 @@ IoErrorHandler:
     Public Function ReadDatFile(ByVal f As String) As String
 
         Dim fh As Integer
-        Dim lg As Integer
+        Dim FileLength As Integer
         Dim s As String
 
         Dim ErrNum As Integer
@@ -535,13 +534,13 @@ IoErrorHandler:
             ' LockReadWrite keeps other processes out while the content is read.
             FileOpen(fh, f, OpenMode.Binary, _
                      OpenAccess.ReadWrite, OpenShare.LockReadWrite)
-            lg = valI(LOF(fh))
+            FileLength = valI(LOF(fh))
 
             s = ""
-            If lg > 0 Then
+            If FileLength > 0 Then
                 ' The buffer is prefilled to the file length so FileGet reads exactly that many
                 ' bytes.
-                s = StringS(".", lg)
+                s = StringS(".", FileLength)
                 FileGet(fh, s, , False)
             End If
 
@@ -1134,15 +1133,10 @@ IoErrorHandler:
             WriteIniString(ITT_Inifile, ELS_DB_SERV, sa, sc)
         End If
 
-        ELS_USE_MSSQL = False
-        ELS_USE_FBSQL = False
-
         ' Only a leading $(ODBC) is removed, and only once; $(SERVER) and $(CLIENT) must then
         ' stand at position 1 to be recognised.
         If StrEqual(Mid(sc, 1, 7), "$(ODBC)") Then
-            Dim sr As String
-            sr = Replace(sc, "$(ODBC)", "", 1, 1, CompareMethod.Text)
-            sc = Trim(sr)
+            sc = Trim(Replace(sc, "$(ODBC)", "", 1, 1, CompareMethod.Text))
         End If
 
         ' The database type comes from the first five characters of the server name, because
@@ -1155,19 +1149,14 @@ IoErrorHandler:
             ELS_SQLSERVER = _
                 (InStr(1, sc, "$(SERVER)", CompareMethod.Text) = 1)
 
-            If ELS_SQLSERVER Then
-                ELS_SQLSERVER = True
-            Else
-                ELS_SQLCLIENT = True
-            End If
+            If Not ELS_SQLSERVER Then ELS_SQLCLIENT = True
 
             If ELS_USE_FBSQL Then
                 ' The database name is everything after the 9-character $(DBNAME) marker. For
                 ' "$(SERVER)fbserver.exe$(DBNAME)db.fdb", X1 is 22 and the name is "db.fdb".
                 X1 = InStr(1, sc, "$(DBNAME)", CompareMethod.Text)
                 If X1 > 0 Then
-                    sa = Trim(Mid(sc, X1 + 9))
-                    ELS_FB_DBNAME = sa
+                    ELS_FB_DBNAME = Trim(Mid(sc, X1 + 9))
                     If ELS_SQLSERVER Then
                         'See if DBNAME is already set to localhost
                         '  if this is a networkpath
@@ -1268,9 +1257,7 @@ IoErrorHandler:
 
         ' Unlike the ELS path, $(ODBC) is removed wherever it appears, not only at the start.
         If InStr(1, sc, "$(ODBC)", CompareMethod.Text) > 0 Then
-            Dim sr As String
-            sr = Replace(sc, "$(ODBC)", "", 1, 1, CompareMethod.Text)
-            sc = Trim(sr)
+            sc = Trim(Replace(sc, "$(ODBC)", "", 1, 1, CompareMethod.Text))
         End If
 
         ITT_USE_MSSQL = StrEqual(Mid(ITT_DB_START, 1, 5), "MSSQL")
@@ -1280,17 +1267,12 @@ IoErrorHandler:
 
             ITT_SQLSERVER = _
                 (InStr(1, sc, "$(SERVER)", CompareMethod.Text) = 1)
-            If ITT_SQLSERVER Then
-                ITT_SQLSERVER = True
-            Else
-                ITT_SQLCLIENT = True
-            End If
+            If Not ITT_SQLSERVER Then ITT_SQLCLIENT = True
 
             If ITT_USE_FBSQL Then
                 X1 = InStr(1, sc, "$(DBNAME)", CompareMethod.Text)
                 If X1 > 0 Then
-                    sa = Trim(Mid(sc, X1 + 9))
-                    ITT_FB_DBNAME = sa
+                    ITT_FB_DBNAME = Trim(Mid(sc, X1 + 9))
                     If ITT_SQLSERVER Then
                         'See if DBNAME is already set to localhost
                         '  if this is a networkpath
@@ -1363,7 +1345,6 @@ IoErrorHandler:
 
         Dim X2 As Integer
 
-        AppTitle = My.Application.Info.Title
         AppTitle = "ELS4 PELSAZO"
 
         ' Padding with spaces lets switches match as whole words, case-insensitively.
@@ -1639,8 +1620,7 @@ IoErrorHandler:
         If PSrvIPData = "0.0.0.0" Then PSrvIPData = ""
         PSrvIPData4 = StringC(Chr(0), 4)
         If IPF.IsIpAddr(PSrvIPData) Then
-            sa = IPF.IpToString4Hex(PSrvIPData)
-            PSrvIPData4 = Hex2StringToString(sa)
+            PSrvIPData4 = Hex2StringToString(IPF.IpToString4Hex(PSrvIPData))
         End If
         ' The port is stored as two characters, high byte first. Example: 4001 is hex 0FA1, giving
         ' Chr(&H0F) & Chr(&HA1).

@@ -34,14 +34,13 @@ Module REGISTRY1
         Dim i As Integer
         Dim RC As Integer
         Dim hKey As Integer
-        Dim hDepositObject As Integer
         Dim KeyValType As Integer
         Dim tmpVal As String
         Dim KeyValSize As Integer
         'Open the specified key
 
         KeyVal = ""
-        RC = RegOpenKeyEx(KeyRoot, KeyName, 0, KEY_QUERY_VALUE, hDepositObject)
+        RC = RegOpenKeyEx(KeyRoot, KeyName, 0, KEY_QUERY_VALUE, hKey)
         If RC Then GoTo GetKeyError 'Handle Errors
 
         ' The size goes in and comes out. 1024 bytes are offered, and a larger value makes the
@@ -49,7 +48,7 @@ Module REGISTRY1
         tmpVal = New String(Chr(0), 1024)
         KeyValSize = 1024
 
-        RC = RegQueryValueEx(hDepositObject, SubKeyRef, 0, KeyValType, tmpVal, KeyValSize)
+        RC = RegQueryValueEx(hKey, SubKeyRef, 0, KeyValType, tmpVal, KeyValSize)
         If RC Then GoTo GetKeyError 'Handle Errors
         'Retrieve The Key's Value
         If KeyValType = REG_SZ Then 'Search Data Types
@@ -76,14 +75,14 @@ Module REGISTRY1
 
         GetKeyValue = True 'Return Success
 
-        RegCloseKey(hDepositObject) 'Close the Current open Reg-Key and Return a Success...
+        RegCloseKey(hKey) 'Close the Current open Reg-Key and Return a Success...
         GoTo GetKeyValueFin
 
 ' Both failures end here with an empty KeyVal and False.
 GetKeyError: 'Clean up if Error
         KeyVal = ""
         GetKeyValue = False
-        RegCloseKey(hDepositObject)
+        RegCloseKey(hKey)
 
 GetKeyValueFin:
     End Function

@@ -4,10 +4,7 @@ Module USINGX
     ''' Widens the Short to Integer and formats as using1I.
     ''' </summary>
     Public Function using1I16(ByVal u As String, ByVal p1 As Short) As String
-        Dim p1I As Integer
-
-        p1I = p1
-        using1I16 = using1I(u, p1I)
+        using1I16 = using1I(u, p1)
     End Function
     ''' <summary>
     ''' Fills the first run of "#" with p1, right-aligned, and a longer number widens the run with
@@ -84,12 +81,7 @@ Module USINGX
     End Function
 
     Public Function using2I16(ByVal u As String, ByVal p1 As Short, ByVal p2 As Short) As String
-        Dim p1I As Integer
-        Dim p2I As Integer
-
-        p1I = p1
-        p2I = p2
-        using2I16 = using2I(u, p1I, p2I)
+        using2I16 = using2I(u, p1, p2)
     End Function
     ''' <summary>
     ''' Same as using1I for p1, then fills the next "#" run with p2 the same way.

@@ -10,12 +10,12 @@ Friend Class languageF
 		For N = 0 To 5
 			If optLg(N).Checked Then
 				' Radio index 0..5 maps to xLG_PG 1..6.
-				Dim mbCaptionCode As Integer = N + 1
+				Dim NewLG_PG As Integer = N + 1
 
 				' If the language is unchanged, nothing is written, yet the dialog still returns
 				' OK.
-				If mbCaptionCode <> PELSAZO1.xLG_PG Then
-					PELSAZO1.xLG_PG = mbCaptionCode
+				If NewLG_PG <> PELSAZO1.xLG_PG Then
+					PELSAZO1.xLG_PG = NewLG_PG
 					Dim ITT_Inif_Key As String
 					' Code 1 and any unlisted code both get "GR".
 					Select Case PELSAZO1.xLG_PG
@@ -35,7 +35,7 @@ Friend Class languageF
 					PELSAZO1.WriteIniString(PELSAZO1.ITT_Inifile, "Settings", "Language", ITT_Inif_Key)
 					' Both settings files get the same key.
 					PELSAZO1.WriteIniString(PELSAZO1.ITT_Inifile2, "Settings", "Language", ITT_Inif_Key)
-					LOAD_LG1.LoadTextFile(LCase(PELSAZO1.AppDir & "pelsazo.lg"), ITT_Inif_Key, 96)
+					LOAD_LG1.LoadTextFile(LCase(PELSAZO1.AppDir & "pelsazo.lg"), ITT_Inif_Key, PELSAZO1.MAX_SZ)
 				End If
 				Exit For
 			End If
@@ -79,7 +79,6 @@ Friend Class languageF
 			If .Checked Then
 				' Index + 1 skips image 0, the same offset as in Load.
 				picFlag.Image = imgFlags.Images.Item(Index + 1)
-				optLg.Item(Index).Checked = True
 			End If
 		End With
 	End Sub

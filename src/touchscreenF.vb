@@ -151,8 +151,7 @@ lbl3_xTimer_OK:
     Public Sub SetInfoLabel(ByVal xinfo As String, ByVal xduration As Integer, Optional ByVal FontHeight As Integer = 24)
         If TimeoutInfinite Then Exit Sub
 
-        Dim t As New Object
-        t = hex0(xduration, 8) + hex0(FontHeight, 2) + xinfo
+        Dim t As Object = hex0(xduration, 8) + hex0(FontHeight, 2) + xinfo
         InfoThread = New Thread(AddressOf Me.InfoThreadExec)
 
         'Entgültig...
@@ -229,14 +228,12 @@ lbl3_xTimer_OK:
             Dim xx_PG As String
             ' Only 2, 3 and 4 have their own image folder; 5, 6 and all other values use the GR
             ' folder.
-            With xLG_PG
-                Select Case .ToString
-                    Case "2" : xx_PG = "UK"
-                    Case "3" : xx_PG = "NL"
-                    Case "4" : xx_PG = "FR"
-                    Case Else : xx_PG = "GR"
-                End Select
-            End With
+            Select Case xLG_PG
+                Case 2 : xx_PG = "UK"
+                Case 3 : xx_PG = "NL"
+                Case 4 : xx_PG = "FR"
+                Case Else : xx_PG = "GR"
+            End Select
 
             lbl1.Image = Image.FromFile(AppDir & using1S("DOM_PNG\#\800x70.PNG", xx_PG))
             lbl3.Image = Image.FromFile(AppDir & using1S("DOM_PNG\#\800x418-x0.PNG", xx_PG))
@@ -288,7 +285,7 @@ lbl3_xTimer_OK:
         Me.Top = 0
 
         ' Window mode is kept only when the working area is wider than the 800-pixel form.
-        If DO_WINDOWMODE Then DO_WINDOWMODE = CBool(My.Computer.Screen.WorkingArea.Width > 800)
+        If DO_WINDOWMODE Then DO_WINDOWMODE = My.Computer.Screen.WorkingArea.Width > 800
 
         If DO_DEBUGMODE OrElse DO_WINDOWMODE Then   'Debug-Modus
             Me.TopMost = False
@@ -403,11 +400,11 @@ lbl3_xTimer_OK:
                 If ShowLanguageFlag AndAlso Not (Me.picXX.Visible) Then
                     ' The current flag is shown only while the flag list (picGR) is closed.
                     Me.picXX.Visible = Not (Me.picGR).Visible
-                    Me.lblPicXX.Visible = CBool(Me.picXX.Visible OrElse Me.picGR.Visible)
+                    Me.lblPicXX.Visible = Me.picXX.Visible OrElse Me.picGR.Visible
                 End If
 
             Else
-                If Not CStr(xcur) = "lbl3.Image" Then
+                If Not xcur = "lbl3.Image" Then
                     xcur = "lbl3.Image"
                     Me.lbl3.Image = Me.lbl3x0.Image
                 End If
@@ -523,7 +520,7 @@ ExitTimer_xTimer10_OK:
         If xLG_PG = LG_xx Then
             Me.lblPicXX.Text = CStr(Me.lblPicXX.Tag)
         Else
-            Dim cLG_GH As String
+            Dim LgExt As String
 
             xLG_PG = LG_xx
 
@@ -531,33 +528,33 @@ ExitTimer_xTimer10_OK:
                 Case 2
                     Me.picXX.Image = Me.picUK.Image
                     Me.lblPicXX.Text = "English"
-                    cLG_GH = "UK"
+                    LgExt = "UK"
                 Case 3
                     Me.picXX.Image = Me.picNL.Image
                     Me.lblPicXX.Text = "Nederlands"
-                    cLG_GH = "NL"
+                    LgExt = "NL"
                 Case 4
                     Me.picXX.Image = Me.picFR.Image
                     Me.lblPicXX.Text = "Français"
-                    cLG_GH = "FR"
+                    LgExt = "FR"
                 Case 5
                     Me.picXX.Image = Me.picSP.Image
                     Me.lblPicXX.Text = "Español"
-                    cLG_GH = "SP"
+                    LgExt = "SP"
                 Case 6
                     Me.picXX.Image = Me.picIT.Image
                     Me.lblPicXX.Text = "Italiano"
-                    cLG_GH = "IT"
+                    LgExt = "IT"
                 Case Else
                     Me.picXX.Image = Me.picGR.Image
                     Me.lblPicXX.Text = "Deutsch"
-                    cLG_GH = "GR"
+                    LgExt = "GR"
             End Select
 
-            WriteIniString(ITT_Inifile, "Settings", "Language", cLG_GH)
-            WriteIniString(ITT_Inifile2, "Settings", "Language", cLG_GH)
+            WriteIniString(ITT_Inifile, "Settings", "Language", LgExt)
+            WriteIniString(ITT_Inifile2, "Settings", "Language", LgExt)
 
-            LoadTextFile(LCase(AppDir & "pelsazo.lg"), cLG_GH, 96)
+            LoadTextFile(LCase(AppDir & "pelsazo.lg"), LgExt, MAX_SZ)
 
             Me.Load_Images()
 
