@@ -41,32 +41,26 @@ Friend Class clsEls4DB
         Get_ELS_VarConfig = retstr
     End Function
     Private Function Get_ELS_GruppenDesc(ByVal xGruppenNr As String, ByRef DbError As Boolean, ByRef DebugMsg As String) As String
-        Dim retstr As String
         Dim w_table As String
         Dim w_xfield As String
         Dim w_where As String
-        Dim ErrCode As Integer
 
         w_table = "domtronic.Gruppen"
         w_xfield = "Beschreibung"
         ' The number is appended unquoted, so only numeric text fits here. Integer arguments are
         ' converted implicitly.
         w_where = "where GruppenNr=" & xGruppenNr
-        retstr = OdbcConELS.ODBC_Get_Field(w_table, w_xfield, w_where, DbError, DebugMsg, False)
-        Get_ELS_GruppenDesc = retstr
+        Return OdbcConELS.ODBC_Get_Field(w_table, w_xfield, w_where, DbError, DebugMsg, False)
     End Function
     Private Function Get_ELS_DeviceDesc(ByVal xDeviceNr As String, ByRef DbError As Boolean, ByRef DebugMsg As String) As String
-        Dim retstr As String
         Dim w_table As String
         Dim w_xfield As String
         Dim w_where As String
-        Dim ErrCode As Integer
 
         w_table = "domtronic.Devices"
         w_xfield = "Beschreibung"
         w_where = "where DeviceNr=" & xDeviceNr
-        retstr = OdbcConELS.ODBC_Get_Field(w_table, w_xfield, w_where, DbError, DebugMsg, False)
-        Get_ELS_DeviceDesc = retstr
+        Return OdbcConELS.ODBC_Get_Field(w_table, w_xfield, w_where, DbError, DebugMsg, False)
     End Function
     ''' <summary>
     ''' Copies licence data and settings from ELS to ITT and derives ANLAGEN_NR and PRO_TRSCONFIG.
@@ -699,8 +693,7 @@ Friend Class clsEls4DB
     ''' is quoted with Addhk. DoCommit is passed through to the update.
     ''' </summary>
     Private Function ELS_UpdateX_DeviceFeldX(ByVal DeviceNr As Integer, ByVal xfield As String, ByVal xset As String, ByVal DoCommit As Boolean, ByRef DebugMsg As String) As Boolean
-        Dim RecordCnt As Short
-        Dim DbError As Boolean
+        Dim NoRecord As Boolean
         Dim w_table, w_where, w_set, updString As String
         w_table = "domtronic.Devices"
         w_where = WhereDeviceNr(DeviceNr)
@@ -713,7 +706,7 @@ Friend Class clsEls4DB
         If OdbcConELS.ODBC_ExecUpdateStatement(w_table,
                                                updString,
                                                0,
-                                               DbError,
+                                               NoRecord,
                                                DoCommit,
                                                DebugMsg) Then
             Return True
@@ -765,7 +758,6 @@ Friend Class clsEls4DB
         Dim NoMoreData As Boolean
         Dim DeviceZuoNrArray(,) As String
         Dim DeviceZuoNrArray2(,) As String
-        Dim Matches As Integer
         Dim RightsCnt As Integer
         Dim DeviceNr As Integer
         Dim ZeitzonenNr As Integer
@@ -773,13 +765,10 @@ Friend Class clsEls4DB
         Dim AuthorizedDeviceNr As Integer
         Dim AuthorizedZeitzonenNr As Integer
         Dim zi, zii, zk As Integer
-        Dim BreakLoop As Boolean
-        Dim IDfound As Boolean
         Dim DeviceTypes As String
         Dim DeviceGroupID As Integer
-        Dim GroupID As Integer
-        Dim GroupIDcnt, SingleIDcnt, SingleIDFailedcnt, IDFailedCnt As Integer
-        Dim GroupIDFailedcnt As Integer
+        Dim GroupZeitzonenNr As Integer
+        Dim GroupIDcnt, SingleIDcnt, SingleIDFailedcnt As Integer
         Dim w_table, w_fields, w_where, w_order, xstring As String
         w_table = "domtronic.VDevice_Rechte"
         DeviceTypes = "'21','22','26','28','36','3F','41','47','48','49','4B','4D','4F'"
@@ -910,10 +899,10 @@ Friend Class clsEls4DB
                                                   DebugMsg)
             If DbError Then Return 0
 
-            ' From here GroupID holds a time zone number, not an area group ID; 0 means no group
-            ' entry is possible.
+            ' GroupZeitzonenNr is the time zone a group entry would carry; 0 means no group entry is
+            ' possible.
             If RightsCnt = 0 Then
-                GroupID = 0
+                GroupZeitzonenNr = 0
             Else
                 w_fields = "GruppenNr,ZeitzonenNr"
                 w_order = "order by GruppenNr"
@@ -937,10 +926,10 @@ Friend Class clsEls4DB
                 ' Several assignments count only when all of them carry this right's time zone. A
                 ' single differing time zone gives 0.
                 If RecordCnt2 > 1 Then
-                    GroupID = ZeitzonenNr
+                    GroupZeitzonenNr = ZeitzonenNr
                     For zii = 1 To RecordCnt2
                         If DeviceZuoNrArray2(zii, 2) <> CStr(ZeitzonenNr) Then
-                            GroupID = 0
+                            GroupZeitzonenNr = 0
                             Exit For
                         End If
                     Next
@@ -964,11 +953,11 @@ Friend Class clsEls4DB
                         DebugMsg = AddByCrLf(DebugMsg, xDebugMsg)
                     End If
                 Else
-                    GroupID = valI(DeviceZuoNrArray2(1, 2))
+                    GroupZeitzonenNr = valI(DeviceZuoNrArray2(1, 2))
                 End If
             End If
 
-            If GroupID = 0 Then
+            If GroupZeitzonenNr = 0 Then
                 If SingleIDcnt >= SingleIDMax Then
                     SingleIDFailedcnt = SingleIDFailedcnt + 1
                     SingleIDFailedArray(SingleIDFailedcnt, 0) = DeviceNr
@@ -1012,7 +1001,7 @@ Friend Class clsEls4DB
                     ' The area gets the group entry with the assignment's time zone, and this
                     ' device a single ID with its own time zone. If no single slot is free,
                     ' neither is added and the right fails.
-                    If ZeitzonenNr <> GroupID Then
+                    If ZeitzonenNr <> GroupZeitzonenNr Then
                         'SingleID
                         If SingleIDcnt >= SingleIDMax Then
                             SingleIDFailedcnt = SingleIDFailedcnt + 1
@@ -1027,14 +1016,14 @@ Friend Class clsEls4DB
                             GroupIDcnt = GroupIDcnt + 1
                             GroupIDArray(GroupIDcnt, 0) = DeviceGroupID
                             GroupIDArray(GroupIDcnt, 1) = AuthorizedDeviceNr
-                            GroupIDArray(GroupIDcnt, 2) = GroupID
+                            GroupIDArray(GroupIDcnt, 2) = GroupZeitzonenNr
                         End If
                     Else
                         'GroupID
                         GroupIDcnt = GroupIDcnt + 1
                         GroupIDArray(GroupIDcnt, 0) = DeviceGroupID
                         GroupIDArray(GroupIDcnt, 1) = AuthorizedDeviceNr
-                        GroupIDArray(GroupIDcnt, 2) = GroupID
+                        GroupIDArray(GroupIDcnt, 2) = GroupZeitzonenNr
                     End If
                 End If
             Else
@@ -1094,7 +1083,7 @@ Friend Class clsEls4DB
                         ' Example: area devices 10, 11 and 12 all on time zone 5, with a group
                         ' assignment on time zone 5, give one group entry. Rights 11 and 12 are
                         ' then set to "0" so the loop skips them.
-                        If RechteErstellt = True And ZeitzonenNr = GroupID Then
+                        If RechteErstellt = True And ZeitzonenNr = GroupZeitzonenNr Then
                             'GroupID
                             GroupIDcnt = GroupIDcnt + 1
                             GroupIDArray(GroupIDcnt, 0) = DeviceGroupID
@@ -1114,18 +1103,18 @@ Friend Class clsEls4DB
                         ' one free single slot beside the group entry.
                         For zii = 0 To RecordCnt2
                             AuthorizedZeitzonenNr = DeviceRechteArray4(zii, 1)
-                            If AuthorizedZeitzonenNr <> GroupID Then RightsCnt = RightsCnt + 1
+                            If AuthorizedZeitzonenNr <> GroupZeitzonenNr Then RightsCnt = RightsCnt + 1
                         Next
                         If (SingleIDMax - SingleIDcnt) >= (RightsCnt) Then
                             'GroupID
                             GroupIDcnt = GroupIDcnt + 1
                             GroupIDArray(GroupIDcnt, 0) = DeviceGroupID
                             GroupIDArray(GroupIDcnt, 1) = AuthorizedDeviceNr
-                            GroupIDArray(GroupIDcnt, 2) = GroupID
+                            GroupIDArray(GroupIDcnt, 2) = GroupZeitzonenNr
                             'SingleID
                             For zii = 0 To RecordCnt2
                                 AuthorizedZeitzonenNr = DeviceRechteArray4(zii, 1)
-                                If AuthorizedZeitzonenNr <> GroupID Then
+                                If AuthorizedZeitzonenNr <> GroupZeitzonenNr Then
                                     DeviceNr = DeviceRechteArray4(zii, 0)
                                     ZeitzonenNr = DeviceRechteArray4(zii, 1)
                                     If SingleIDcnt >= SingleIDMax Then
@@ -1188,12 +1177,12 @@ skipLoop:
     ''' </summary>
     Private Function PRO_AssignGroupID(ByVal ZuoDeviceNr As Integer, ByRef DbError As Boolean, ByRef DebugMsg As String) As Integer
         Dim RecordCnt, RecordCnt2, MaxIDs As Integer
-        Dim GruppeOk As Boolean
+        Dim NoMoreData As Boolean
         Dim DeviceNrArray(,) As String
         Dim found() As Boolean
-        Dim w_table, w_field, w_where, w_fields, w_max, w_order As String
-        Dim xfield, xi, xvalue, lastvalue, m_i As Integer
-        Dim DeviceNr, GruppenNr As Integer
+        Dim w_table, w_field, w_where, w_fields, w_order As String
+        Dim GroupID, xi, xvalue, MinGroupID As Integer
+        Dim DeviceNr As Integer
         Dim VelsDesc As String
         Dim DebugMsg2 As String
 
@@ -1209,7 +1198,7 @@ skipLoop:
         w_field = "max(DX_S4)"
         w_where = Addhk("FF")
         w_where = Using1s("where DeviceTyp in (#) and not (DX_S4 is null)", w_where)
-        xfield = OdbcConELS.ODBC_Get_Result(w_table,
+        GroupID = OdbcConELS.ODBC_Get_Result(w_table,
                                             w_field,
                                             w_where,
                                             DbError,
@@ -1223,11 +1212,11 @@ skipLoop:
             Return 0
         End If
 
-        xfield = xfield + 1
+        GroupID = GroupID + 1
 
-        ' Example: config 2 allows 80 IDs. With ID 80 in use xfield becomes 81, and the scan looks
+        ' Example: config 2 allows 80 IDs. With ID 80 in use GroupID becomes 81, and the scan looks
         ' for a gap from 1 upward.
-        If xfield > MaxIDs Then
+        If GroupID > MaxIDs Then
             ReDim found(MaxIDs)
 
             w_table = "domtronic.Devices"
@@ -1256,7 +1245,7 @@ skipLoop:
                                                     DeviceNrArray,
                                                     0,
                                                     RecordCnt2,
-                                                    GruppeOk,
+                                                    NoMoreData,
                                                     DebugMsg,
                                                     0,
                                                     0) = False Then
@@ -1266,7 +1255,7 @@ skipLoop:
 
                 For xi = 1 To RecordCnt2
                     DeviceNr = valI(DeviceNrArray(xi, 1))
-                    xfield = valI(DeviceNrArray(xi, 2))
+                    GroupID = valI(DeviceNrArray(xi, 2))
                     w_where = Using2s("where HandheldNr=# and DeviceTyp in (#)", DeviceNr, "'21','22','26','28','36','3F','41','47','48','49','4B','4D','4F'")
                     xvalue = OdbcConELS.ODBC_Get_Count("domtronic.VDevice_Zuordnung",
                                                        w_where,
@@ -1275,27 +1264,27 @@ skipLoop:
                                                        DebugMsg)
                     If DbError = True Then Return 0
                     ' An area with no devices of the listed types gives up its ID at once,
-                    ' committed, and does not count as used. m_i = 0 lets xfield 0 pass the range
+                    ' committed, and does not count as used. MinGroupID = 0 lets GroupID 0 pass the range
                     ' check; found(0) is never read.
                     If xvalue = 0 Then
                         If ELS_UpdateX_DeviceFeldX(DeviceNr, "DX_S4", "NULL", True, DebugMsg) = False Then
                             DbError = True
                             Return 0
                         End If
-                        xfield = 0
-                        m_i = 0
+                        GroupID = 0
+                        MinGroupID = 0
                     Else
-                        m_i = 1
+                        MinGroupID = 1
                     End If
-                    If xfield < m_i Or xfield > MaxIDs Then GoTo skip1
-                    found(xfield) = True
+                    If GroupID < MinGroupID Or GroupID > MaxIDs Then GoTo skip1
+                    found(GroupID) = True
 skip1:
                 Next
             End If
             ' The lowest free ID wins, so freed IDs are reused before higher ones.
             For xi = 1 To MaxIDs
                 If found(xi) = False Then
-                    xfield = xi
+                    GroupID = xi
                     GoTo exitloop
                 End If
             Next
@@ -1309,12 +1298,12 @@ skip1:
         End If
 
 exitloop:
-        ' xfield is an Integer passed to a String parameter, so it is written quoted.
-        If ELS_UpdateX_DeviceFeldX(ZuoDeviceNr, "DX_S4", xfield, True, DebugMsg) = False Then
+        ' GroupID is an Integer passed to a String parameter, so it is written quoted.
+        If ELS_UpdateX_DeviceFeldX(ZuoDeviceNr, "DX_S4", GroupID, True, DebugMsg) = False Then
             DbError = True
             Return 0
         End If
-        Return xfield
+        Return GroupID
     End Function
     ''' <summary>
     ''' Gives an area group ID, through PRO_AssignGroupID, to every area that lacks one and has at
@@ -1324,9 +1313,9 @@ exitloop:
         Static lasttime As DateTime
         Static firsttime As Boolean
         Dim DeviceNrArray(,) As String
-        Dim w_table, w_field, w_where, w_fields, w_order As String
-        Dim DeviceNr, RecordCnt, MaxIDs, xi, xvalue, xvalue2 As Integer
-        Dim GruppeOk, retval As Boolean
+        Dim w_table, w_where, w_fields, w_order As String
+        Dim DeviceNr, RecordCnt, RecordCnt2, xi, xvalue As Integer
+        Dim NoMoreData As Boolean
         Dim tdatetime As DateTime
 
         Select Case PRO_TRSCONFIG
@@ -1372,8 +1361,8 @@ exitloop:
                                             RecordCnt,
                                             DeviceNrArray,
                                             0,
-                                            MaxIDs,
-                                            GruppeOk,
+                                            RecordCnt2,
+                                            NoMoreData,
                                             DebugMsg,
                                             0,
                                             0) = False Then
@@ -1381,8 +1370,7 @@ exitloop:
             Exit Sub
         End If
 
-        ' MaxIDs here holds the number of rows read, not an ID limit.
-        For xi = 1 To MaxIDs
+        For xi = 1 To RecordCnt2
             DeviceNr = valI(DeviceNrArray(xi, 1))
             w_where = Using2s("where HandheldNr=# and DeviceTyp in (#)", DeviceNr, "'21','22','26','28','36','3F','41','47','48','49','4B','4D','4F'")
             xvalue = OdbcConELS.ODBC_Get_Count("domtronic.VDevice_Zuordnung",
@@ -1393,7 +1381,7 @@ exitloop:
             ' Areas with no devices of the listed types need no ID.
             If xvalue <= 0 Then GoTo weiter
 
-            xvalue2 = PRO_AssignGroupID(DeviceNr, DbError, DebugMsg)
+            PRO_AssignGroupID(DeviceNr, DbError, DebugMsg)
             If DbError Then Exit Sub
 
 weiter:
@@ -1938,9 +1926,9 @@ EndOfCase:
     Private Function Update_TrsProgDates(ByRef DebugMsg As String) As Boolean
         Dim RecordCnt, RecordCnt2 As Integer
         Dim myValues(,), myValues2(,), w_table, w_fields, w_where As String
-        Dim w_order, w_field, w_table2 As String
+        Dim w_order As String
         Dim DbError, NoMoreData As Boolean
-        Dim GueltigVon, GueltigBis, GueltigVon2, GueltigBis2 As String
+        Dim updString As String
         Dim DoubleVon, DoubleBis, DoubleVon2, DoubleBis2 As Double
         Dim zi As Integer
 
@@ -1991,15 +1979,15 @@ EndOfCase:
         xcolumn = 2
 
         Dim xstring, xstring2 As String
-        Dim xvar3 As Integer
+        Dim StammNr As Integer
         ReDim myValues2(xrow, xcolumn)
         For zi = 1 To RecordCnt
-            xvar3 = valI(myValues(zi, 1))
+            StammNr = valI(myValues(zi, 1))
             xstring = myValues(zi, 5)
             xstring2 = myValues(zi, 6)
-            DebugMsg = AddByCrLfTS(DebugMsg, "Comparing SID: " & CStr(xvar3) & " - " & myValues(zi, 2) & " - " & NameVorname(myValues(zi, 3), myValues(zi, 4)))
+            DebugMsg = AddByCrLfTS(DebugMsg, "Comparing SID: " & CStr(StammNr) & " - " & myValues(zi, 2) & " - " & NameVorname(myValues(zi, 3), myValues(zi, 4)))
 
-            w_where = WhereStammNr(xvar3)
+            w_where = WhereStammNr(StammNr)
             'RecordCnt2 ist immer 1 aber RecordCnt2=0 bei nicht gefunden!!!
             If OdbcConELS.ODBC_ReadXRowsXFields("domtronic.Stamms",
                                                 w_fields,
@@ -2039,11 +2027,11 @@ EndOfCase:
                 If DoubleBis2 <> DoubleBis Then NoMoreData = True
             End If
             If NoMoreData = True Then
-                GueltigVon = "update domtronic.Stamms set ST_T1=" & OdbcConELS.Convert_DateTime(xstring)
-                GueltigVon = GueltigVon & ",ST_T2=" & OdbcConELS.Convert_DateTime(xstring2)
-                GueltigVon = GueltigVon & " where StammNr=" & xvar3
+                updString = "update domtronic.Stamms set ST_T1=" & OdbcConELS.Convert_DateTime(xstring)
+                updString = updString & ",ST_T2=" & OdbcConELS.Convert_DateTime(xstring2)
+                updString = updString & " where StammNr=" & StammNr
                 If OdbcConELS.ODBC_ExecUpdateStatement("domtronic.Stamms",
-                                                       GueltigVon,
+                                                       updString,
                                                        100,
                                                        DbError,
                                                        True,
@@ -2059,9 +2047,9 @@ EndOfCase:
         Next
 
         ' Clears every flag in one statement, only after all rows were handled.
-        GueltigVon = "update domtronic.ITT_Stamms set UpdateT1T2=0 where UpdateT1T2=1"
+        updString = "update domtronic.ITT_Stamms set UpdateT1T2=0 where UpdateT1T2=1"
         If OdbcConITT.ODBC_ExecUpdateStatement("domtronic.ITT_Stamms",
-                                               GueltigVon,
+                                               updString,
                                                100,
                                                DbError,
                                                True,
@@ -2076,7 +2064,7 @@ EndOfCase:
     ''' the same transponder is synced again.
     ''' </summary>
     Private Function Check_ITT_Stamms(ByRef DebugMsg As String) As Boolean
-        Dim RecordCnt, retval, xminus As Integer
+        Dim RecordCnt As Integer
         Dim myValues(,) As String
         Dim w_table, w_fields, w_where, w_order As String
         Dim w_xstring As String
@@ -2183,19 +2171,17 @@ EndOfCase:
     Public Function Check_ElsIttConfig(ByRef DebugMsg As String) As Boolean
         Dim ITTwasClosed As Boolean
         Dim ELSwasClosed As Boolean
-        Dim dbError As Boolean
+        Dim StepOk As Boolean
 
         If itt4Connected = False Then
-            ' The connect functions return True on success, so dbError = False here means the
-            ' connection failed.
-            dbError = itt4_ConnectAsDOMITTDBA(DebugMsg)
-            If dbError = False Then GoTo ErrorTerminate
+            StepOk = itt4_ConnectAsDOMITTDBA(DebugMsg)
+            If StepOk = False Then GoTo ErrorTerminate
             ITTwasClosed = True
         End If
 
         If els4Connected = False Then
-            dbError = els4_ConnectAsDomtronic(DebugMsg)
-            If dbError = False Then
+            StepOk = els4_ConnectAsDomtronic(DebugMsg)
+            If StepOk = False Then
                 ElsConOk = False
                 GoTo ErrorTerminate
             End If
@@ -2205,23 +2191,23 @@ EndOfCase:
         ElsConOk = True
 
         DebugMsg = AddByCrLfTS(DebugMsg, "Started verify: ELS-ITT-Config...")
-        dbError = Get_ELS_Config(DebugMsg)
-        If dbError = False Then
+        StepOk = Get_ELS_Config(DebugMsg)
+        If StepOk = False Then
             DebugMsg = AddByCrLfTS(DebugMsg, "Verify done with error.!")
             ElsConOk = False
             GoTo ErrorTerminate
         Else
             DebugMsg = AddByCrLfTS(DebugMsg, "Verify done.")
             If ITTwasClosed = True Then
-                dbError = itt4_DisconnectDOMITTDBA(DebugMsg)
-                If dbError = True Then
+                StepOk = itt4_DisconnectDOMITTDBA(DebugMsg)
+                If StepOk = True Then
                     DebugMsg = AddByCrLfTS(DebugMsg, "ITT database connection closed.")
                 End If
             End If
 
             If ELSwasClosed = True Then
-                dbError = els4_DisconnectDomtronic(DebugMsg)
-                If dbError = True Then
+                StepOk = els4_DisconnectDomtronic(DebugMsg)
+                If StepOk = True Then
                     DebugMsg = AddByCrLfTS(DebugMsg, "ELS database connection closed.")
                 End If
             End If
@@ -2254,20 +2240,18 @@ ErrorTerminate:
         Dim myValues(,) As String
         Dim myValues2(,) As String
         Dim myBuildValues(12) As String
-        Dim w_table, w_where, w_order, w_fields, w_fields2, w_fields3, w_field As String
-        Dim GueltigVon, GueltigVon2, GueltigVon3, GueltigVon4, GueltigBis As String
-        Dim GueltigBis2, GueltigBis3, GueltigOK As String
-        Dim GueltigVon2Valid, GueltigBis2Valid As Boolean
-        Dim GueltigVon3Valid, GueltigBis3Valid As Boolean
-        Dim DoubleVon, DoubleBis, DoubleVon2, DoubleBis2 As Double
-        Dim DoubleVon3, DoubleBis3 As Double
-        Dim xstring, xstring3, ProgString, updString, InfoString As String
+        Dim w_where, w_order, w_fields, w_field As String
+        Dim GueltigVon2, GueltigBis As String
+        Dim GueltigBis2 As String
+        Dim GueltigVon2Valid As Boolean
+        Dim GueltigVon3Valid As Boolean
+        Dim ProgString, InfoString As String
         Dim TransponderTyp, LastChanged, LastChangedELS As String
         Dim RecordCnt, RecordCnt2, RecordCnt3, TrsProgIncomplete As Integer
-        Dim Ind1, TZ As Integer
-        Dim DbError, DbError2, NoMoreData2, StammNrOk, updateOK, xbool1 As Boolean
+        Dim Ind1 As Integer
+        Dim StepOk, DbError2, NoMoreData2, updateOK As Boolean
         Dim NichtGueltig, DoTrsProg As Boolean
-        Dim xvar, xvar2 As Integer
+        Dim ST_S1, ST_S2 As Integer
         Dim ss As String
 
         If StammNr < 0 Then
@@ -2311,8 +2295,8 @@ ErrorTerminate:
 
         If DO_VERIFY_ALL = True Then
             DebugMsg = AddByCrLfTS(DebugMsg, "Started verify: ELS-ITT-Config...")
-            DbError = Get_ELS_Config(DebugMsg)
-            If DbError = False Then
+            StepOk = Get_ELS_Config(DebugMsg)
+            If StepOk = False Then
                 DebugMsg = AddByCrLfTS(DebugMsg, "Verify done with error.!")
                 ElsConOk = False
                 GoTo ErrorTerminate
@@ -2330,8 +2314,8 @@ ErrorTerminate:
             StammNr = 0
         ElseIf DO_VERIFY_GUELTIG_BIS Then
             DebugMsg = AddByCrLfTS(DebugMsg, "Started verify: TrsProgDates...")
-            DbError = Update_TrsProgDates(DebugMsg)
-            If DbError = False Then
+            StepOk = Update_TrsProgDates(DebugMsg)
+            If StepOk = False Then
                 DebugMsg = AddByCrLfTS(DebugMsg, "Verify done with error.!")
                 GoTo ErrorTerminate
             Else
@@ -2345,8 +2329,8 @@ ErrorTerminate:
             End If
         ElseIf DO_VERIFY_DELETED_STAMMNR Then
             DebugMsg = AddByCrLfTS(DebugMsg, "Started verify: Deleted transponders...")
-            DbError = Check_ITT_Stamms(DebugMsg)
-            If DbError = False Then
+            StepOk = Check_ITT_Stamms(DebugMsg)
+            If StepOk = False Then
                 DebugMsg = AddByCrLfTS(DebugMsg, "Verify done with error.!")
                 GoTo ErrorTerminate
             Else
@@ -2406,10 +2390,10 @@ ErrorTerminate:
             ' gap deleted for the next person.
             If TransponderTyp = "09" Or TransponderTyp = "47" Then Continue For
 
-            xvar = valI(myValues(RecordCnt2, 15))
-            xvar2 = valI(myValues(RecordCnt2, 16))
+            ST_S1 = valI(myValues(RecordCnt2, 15))
+            ST_S2 = valI(myValues(RecordCnt2, 16))
             ' Programming data is built only for type "0C" with ST_S1 = 1 and ST_S2 = -1.
-            DoTrsProg = (TransponderTyp = "0C" AndAlso xvar = 1 AndAlso xvar2 = -1)
+            DoTrsProg = (TransponderTyp = "0C" AndAlso ST_S1 = 1 AndAlso ST_S2 = -1)
 
             GueltigVon2Valid = False
             GueltigVon3Valid = False
@@ -2662,7 +2646,6 @@ ErrorTerminate:
 
             ' Only new or changed rows, or programmable ones without TrsProgData, are rebuilt.
             If DoTrsProg = True And (GueltigVon2Valid = True Or GueltigVon3Valid = True) Then
-                xbool1 = True
                 NichtGueltig = False
                 GueltigBis = ""
 
@@ -2673,7 +2656,7 @@ ErrorTerminate:
                     myBuildValues(Ind1) = myValues(RecordCnt2, Ind1)
                 Next
 
-                xstring = Build_TrsProgData(myBuildValues, xbool1, DebugMsg, DbError2, NichtGueltig, GueltigBis, TrsProgIncomplete)
+                ProgString = Build_TrsProgData(myBuildValues, True, DebugMsg, DbError2, NichtGueltig, GueltigBis, TrsProgIncomplete)
                 If DbError2 Then
                     ElsConOk = False
                     GoTo ErrorTerminate
@@ -2686,11 +2669,11 @@ ErrorTerminate:
 
                 ' An empty result, from a DOMTransponder error or the length check, writes
                 ' nothing.
-                If xstring <> "" Then
+                If ProgString <> "" Then
                     w_field = "update domtronic.TrsProgData set "
                     w_field = w_field & "ProgRequired=1"
                     w_field = w_field & ",ProgIncomplete=" & CStr(TrsProgIncomplete)
-                    w_field = w_field & ",IntData=" & Addhk(xstring)
+                    w_field = w_field & ",IntData=" & Addhk(ProgString)
                     w_field = w_field & ",LastChanged=now(*)"
                     w_field = w_field & " " & WhereStammNr(StammNr)
                     updateOK = OdbcConITT.ODBC_ExecUpdateStatement("domtronic.TrsProgData",
@@ -2709,7 +2692,7 @@ ErrorTerminate:
                         w_field = w_field & StammNr & ","
                         w_field = w_field & 1 & ","
                         w_field = w_field & TrsProgIncomplete & ","
-                        w_field = w_field & Addhk(xstring) & ","
+                        w_field = w_field & Addhk(ProgString) & ","
                         w_field = w_field & "now(*))"
                         updateOK = OdbcConITT.ODBC_ExecInsertStatement("domtronic.TrsProgData",
                                                                        w_field,
@@ -2785,8 +2768,8 @@ ErrorTerminate:
             End If
 
             If els4Connected = True Then
-                DbError = els4_DisconnectDomtronic(DebugMsg)
-                If DbError = False Then
+                StepOk = els4_DisconnectDomtronic(DebugMsg)
+                If StepOk = False Then
                     ElsConOk = False
                     GoTo ErrorTerminate
                 End If
