@@ -77,8 +77,7 @@ Partial Public Class pelsazoF
                 ' The pane is hidden while it is trimmed and shown again afterwards.
                 rtb0.Visible = False
                 rtb0.ReadOnly = False
-                Dim s0 As String = rtb0.Text
-                Dim j As Integer = InStr(20000, s0, vbLf)
+                Dim j As Integer = InStr(20000, rtb0.Text, vbLf)
                 If j > 0 Then
                     rtb0.SelectionStart = 0
                     rtb0.SelectionLength = j
@@ -123,8 +122,7 @@ Partial Public Class pelsazoF
             If i > 60000 Then
                 rtb1.Visible = False
                 rtb1.ReadOnly = False
-                Dim s0 As String = rtb1.Text
-                Dim j As Integer = InStr(20000, s0, vbLf)
+                Dim j As Integer = InStr(20000, rtb1.Text, vbLf)
                 If j > 0 Then
                     rtb1.SelectionStart = 0
                     rtb1.SelectionLength = j
@@ -165,8 +163,7 @@ Partial Public Class pelsazoF
             If i > 60000 Then
                 rtb2.Visible = False
                 rtb2.ReadOnly = False
-                Dim s0 As String = rtb2.Text
-                Dim j As Integer = InStr(20000, s0, vbLf)
+                Dim j As Integer = InStr(20000, rtb2.Text, vbLf)
                 If j > 0 Then
                     rtb2.SelectionStart = 0
                     rtb2.SelectionLength = j

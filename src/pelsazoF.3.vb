@@ -678,11 +678,11 @@ ErrExit:
       ' XMAC is expected as six two-digit hex groups with one separator each (17 characters). The
       ' last four groups form the serial. Example: "00-1A-2B-3C-4D-5E" gives "2B3C4D5E".
       If Len(XMAC) = 17 Then
-        Dim SNr5 As String = Mid(XMAC, 7, 2) & Mid(XMAC, 10, 2) & Mid(XMAC, 13, 2) & Mid(XMAC, 16, 2)
+        Dim SNr8 As String = Mid(XMAC, 7, 2) & Mid(XMAC, 10, 2) & Mid(XMAC, 13, 2) & Mid(XMAC, 16, 2)
         ' The serial is updated only if the extracted text is valid hex; otherwise the previous
         ' value is kept.
-        If IsNumeric("&H" & SNr5) Then
-          PELSAZO_SNr8 = SNr5
+        If IsNumeric("&H" & SNr8) Then
+          PELSAZO_SNr8 = SNr8
           PELSAZO_SNr = valHexStrI(PELSAZO_SNr8)
           PELSAZO_TypSNr5 = Hex2StringToString(PELSAZO_Typ2 & PELSAZO_SNr8)
           WriteIniString(ITT_Inifile, "Settings", "PELSAZO_SNr", PELSAZO_SNr8)

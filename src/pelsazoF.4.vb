@@ -30,7 +30,7 @@ Partial Public Class pelsazoF
         Dim sData As String
         Dim q As String
         Dim p As String
-        Dim ncLaenge As String
+        Dim sMACAddress As String
         Dim i, ii, zz As Integer
         DoEvents()
         IPAddress = IPF.Get_RemoteIP("", 0)
@@ -46,7 +46,7 @@ Partial Public Class pelsazoF
             ' closes.
             RecvThread2.IsBackground = True
             RecvThread2.Start()
-            RecvThread2.Sleep(0)
+            Thread.Sleep(0)
         End If
 
         sData = ""
@@ -75,11 +75,7 @@ Partial Public Class pelsazoF
                     xWait0 = 200
                 End If
             Else
-                If rc = 0 Then
-                    Exit For
-                Else
-                    Exit For
-                End If
+                Exit For
             End If
         Next 'For ii = 1 To 3
         On Error GoTo 0
@@ -163,18 +159,18 @@ Partial Public Class pelsazoF
             End If
         End If
 
-        ncLaenge = ""
+        sMACAddress = ""
         ' With no key stored, the full network and device summary is shown. With a key stored,
         ' only a changed IP address is reported and its settings are handled again.
         If AESKey32 = "" Then
-            HandleIPConfig(IPAddress, ncLaenge)
+            HandleIPConfig(IPAddress, sMACAddress)
             q = XXX_ITT & " - V" & My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor & ControlChars.NewLine
             q = q & lg(82) & ": " & IPHost & ControlChars.NewLine & ControlChars.NewLine
 
             q = q & lg(83) & ": " & IP_Address & ControlChars.NewLine
             q = q & lg(10) & ": " & IP_SubnetMask & ControlChars.NewLine
             q = q & lg(11) & ": " & IP_Gateway & ControlChars.NewLine
-            q = q & lg(12) & ": " & ncLaenge & ControlChars.NewLine & ControlChars.NewLine
+            q = q & lg(12) & ": " & sMACAddress & ControlChars.NewLine & ControlChars.NewLine
             p = Format2(lg(13), "NET")
             q = q & p & ": " & PELSAZO_Typ2 & "." & PELSAZO_SNr8 & ControlChars.NewLine
             p = Format2(lg(13), "ITT")
@@ -196,7 +192,7 @@ Partial Public Class pelsazoF
                 q = q & using2S("# --> #", IP_Address, IPAddress)
                 'warning
                 AddToMiddleLabel(q, 8000, False, Color.Red)
-                HandleIPConfig(IPAddress, ncLaenge)
+                HandleIPConfig(IPAddress, sMACAddress)
             End If
         End If
 
@@ -285,11 +281,9 @@ Partial Public Class pelsazoF
             sWidth = scrGom.Width
 
             If sWidth > 800 Then
-                Me.Height = MinI(600, scrGom.Height)
                 Me.Width = MaxI(Me.Width, scrGom.Width - 800)
                 Me.Left = scrGom.Right - Me.Width
             ElseIf sWidth > 640 Then
-                Me.Height = MinI(600, scrGom.Height)
                 Me.Width = 240
                 Me.Left = 0
             Else
@@ -313,7 +307,6 @@ Partial Public Class pelsazoF
     End Sub
 
     Private Sub pelsazoF_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
-        Dim q As String
         Dim p As String
         ' Closing before the Shown handler has finished is refused with a beep.
         If FormShownDone = False Then
@@ -404,7 +397,7 @@ Partial Public Class pelsazoF
         End If
     End Sub
 
-    Private Sub _stb2_Panel2_DoubleClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles _stb2_Panel1.DoubleClick
+    Private Sub _stb2_Panel1_DoubleClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles _stb2_Panel1.DoubleClick
         Dim ret, rc As MsgBoxResult
         If My.Computer.Keyboard.ScrollLock = True Then
             ret = MsgBox(lg(23), MsgBoxStyle.Question + MsgBoxStyle.OkCancel + MsgBoxStyle.DefaultButton2)
@@ -432,13 +425,11 @@ Partial Public Class pelsazoF
         Dim cFrame(15) As Byte
         Dim e As String
         Dim p As String
-        Dim q As String
         Dim crc As String
-        Dim cr, cs As Byte
+        Dim crc_l, crc_h As Byte
         Dim DataLaenge, DataLaenge2 As Integer
         Dim i As Integer
         Dim ii As Integer
-        Dim zz As Integer
         Dim zCount As Integer
         Dim bCRC16 As Short
         Dim aeskey As String
@@ -468,7 +459,6 @@ Partial Public Class pelsazoF
         ' bytes pad to 30, so anz = 2 and the length byte is 34.
         e = Chr(2) & Chr(anz * 16 + 2)
         zCount = 0
-        q = ""
         For i = 1 To DataLaenge2 Step 15
             zCount = zCount + 1
             ' A header of 15 marks a full block. The last block carries 16 plus the real byte
@@ -486,19 +476,18 @@ Partial Public Class pelsazoF
             AES.Encrypt4(cFrame, aeskey, 10)
             For ii = 0 To 15
                 e = e & Chr(cFrame(ii))
-                q = q & hex0(cFrame(ii), 2)
                 ' The CRC runs over the encrypted bytes in send order, not over the plain data.
                 bCRC16 = M16C_crc16(cFrame(ii), bCRC16)
             Next
         Next
 
         crc = hex0(bCRC16, 4)
-        ' hex0 gives the high byte first, so cs is the high byte and cr the low byte.
-        cs = valHexStrB(Mid(crc, 1, 2))
-        cr = valHexStrB(Mid(crc, 3, 2))
+        ' hex0 gives the high byte first.
+        crc_h = valHexStrB(Mid(crc, 1, 2))
+        crc_l = valHexStrB(Mid(crc, 3, 2))
 
         ' The CRC goes out low byte first, followed by ETX (3).
-        e = e & Chr(cr) & Chr(cs) & Chr(3)
+        e = e & Chr(crc_l) & Chr(crc_h) & Chr(3)
         p = "Udp1SendReturnData - DataLen: " & Len(e)
         AddToRtb1(p, Color.DarkViolet, False)
         xsock.SendData(e)

@@ -9,36 +9,29 @@ Imports Microsoft.Win32
 
 Partial Public Class pelsazoF
     Inherits System.Windows.Forms.Form
-#Region "Declarations"
-    '
-
-    '
-
-#End Region
-    '
 #Region "udp1"
     Private Function HandleUdp1Data(ByVal xdata As String) As Boolean '
         '
-        Dim PlainB16(15) As Byte '
-        Dim XorB16(15) As Byte '
-        Dim CipherB16(15) As Byte '
+        Dim Block1B16(15) As Byte '
+        Dim Block2B16(15) As Byte '
+        Dim Block3B16(15) As Byte '
         On Error GoTo errHandler
-        Dim KeyName, Msg1, TmpS, Status5 As String
+        Dim AesKey, Msg1, TmpS, resp As String
         Dim LocalHostNewIP, LocalHostSubnetMask, LocalHostGateway As String
-        Dim xlen, ChkSum, ix, jx, ct1n4, CryptBytes, errnum As Int32
+        Dim xlen, rc, ix, jx, k, CryptBytes, errnum As Int32
         Dim IP_config_has_changed, NetworkChangedOK As Boolean
         '
-        Const CallSign5 As String = "D" '
-        Const Passwd5 As String = "P" '
-        Const Version5 As String = "V" '
+        Const CmdStatusRequest As String = "D" '
+        Const CmdSetIP As String = "P" '
+        Const CmdVersion As String = "V" '
         xlen = Len(xdata)
-        Dim cs, rest As Int32
+        Dim BlockCount, rest As Int32
         rest = xlen - 5 'Start + Len + n x 16 Byte + crc_h + crc_l + End
         If rest Mod 16 <> 0 Then Exit Function '
         '
-        cs = rest \ 16
+        BlockCount = rest \ 16
         '
-        If cs > 3 Then Exit Function '
+        If BlockCount > 3 Then Exit Function '
         '
         rest = rest + 2
         '
@@ -52,23 +45,23 @@ Partial Public Class pelsazoF
         '
         ix = 3 'Startbyte und Längenbyte überspringen
         '
-        For ct1n4 = 1 To cs
+        For k = 1 To BlockCount
             '
             For jx = 0 To 15 '16 Byte je AES-Block
-                Select Case ct1n4
+                Select Case k
                     Case 1
-                        PlainB16(jx) = Asc(Mid(xdata, ix, 1)) '
-                        crc16 = M16C_crc16(PlainB16(jx), crc16)
+                        Block1B16(jx) = Asc(Mid(xdata, ix, 1)) '
+                        crc16 = M16C_crc16(Block1B16(jx), crc16)
                     Case 2
-                        XorB16(jx) = Asc(Mid(xdata, ix, 1)) '
-                        crc16 = M16C_crc16(XorB16(jx), crc16)
+                        Block2B16(jx) = Asc(Mid(xdata, ix, 1)) '
+                        crc16 = M16C_crc16(Block2B16(jx), crc16)
                     Case 3
-                        CipherB16(jx) = Asc(Mid(xdata, ix, 1)) '
-                        crc16 = M16C_crc16(CipherB16(jx), crc16)
+                        Block3B16(jx) = Asc(Mid(xdata, ix, 1)) '
+                        crc16 = M16C_crc16(Block3B16(jx), crc16)
                 End Select
                 ix = ix + 1
             Next jx
-        Next ct1n4
+        Next k
         '
         ' crc vom End auslesen
         Dim crcByte1 As Byte = Asc(Mid(xdata, ix, 1))
@@ -83,17 +76,17 @@ Partial Public Class pelsazoF
         'Stop-Byte
         If Mid(xdata, xlen, 1) <> Chr(3) Then Exit Function '
         '
-        KeyName = AES(False) ' Passwort ermitteln
-        AES.Decrypt4(PlainB16, KeyName, 10) '
-        If cs > 1 Then AES.Decrypt4(XorB16, KeyName, 10) '
-        If cs > 2 Then AES.Decrypt4(CipherB16, KeyName, 10) '
+        AesKey = AES(False) ' Passwort ermitteln
+        AES.Decrypt4(Block1B16, AesKey, 10) '
+        If BlockCount > 1 Then AES.Decrypt4(Block2B16, AesKey, 10) '
+        If BlockCount > 2 Then AES.Decrypt4(Block3B16, AesKey, 10) '
         '
         'Len ermitteln - 1. Byte jedes AES-Blocks ist das LEN-Byte
         '
-        ix = PlainB16(0)
+        ix = Block1B16(0)
 
         '
-        Select Case cs
+        Select Case BlockCount
             '
             Case 1
                 If (ix And &HF0) <> &H10 Then GoTo ERR_AES '
@@ -105,7 +98,7 @@ Partial Public Class pelsazoF
             Case 2
                 If ix <> &HF Then GoTo ERR_AES '
                 '
-                ix = XorB16(0) '
+                ix = Block2B16(0) '
                 If (ix And &HF0) <> &H10 Then GoTo ERR_AES '
                 '
                 CryptBytes = (ix And &HF)
@@ -117,10 +110,10 @@ Partial Public Class pelsazoF
 
                 If ix <> &HF Then GoTo ERR_AES '
                 '
-                ix = XorB16(0)
+                ix = Block2B16(0)
                 '
                 If ix <> &HF Then GoTo ERR_AES '
-                ix = CipherB16(0)
+                ix = Block3B16(0)
                 If (ix And &HF0) <> &H10 Then GoTo ERR_AES '
                 '
                 CryptBytes = (ix And &HF)
@@ -131,10 +124,10 @@ Partial Public Class pelsazoF
 
         End Select
         '
-        Dim DecacryptedDataB8 As String = ""
+        Dim DecryptedData As String = ""
         '
-        For ct1n4 = 1 To cs
-            If ct1n4 = cs Then
+        For k = 1 To BlockCount
+            If k = BlockCount Then
                 If (CryptBytes Mod 15) = 0 Then
                     ix = 15
                 Else
@@ -143,32 +136,32 @@ Partial Public Class pelsazoF
             Else
                 ix = 15
             End If
-            Select Case ct1n4
+            Select Case k
                 Case 1
                     '
                     For jx = 1 To ix
-                        DecacryptedDataB8 = DecacryptedDataB8 + Chr(PlainB16(jx))
+                        DecryptedData = DecryptedData + Chr(Block1B16(jx))
                     Next jx
                     '
                 Case 2
                     '
                     For jx = 1 To ix
-                        DecacryptedDataB8 = DecacryptedDataB8 + Chr(XorB16(jx))
+                        DecryptedData = DecryptedData + Chr(Block2B16(jx))
                     Next jx
                     '
                 Case 3
                     '
                     For jx = 1 To ix
-                        DecacryptedDataB8 = DecacryptedDataB8 + Chr(CipherB16(jx))
+                        DecryptedData = DecryptedData + Chr(Block3B16(jx))
                     Next jx
 
             End Select
-        Next ct1n4
+        Next k
         '
-        AddToRtb1("Decoded HexData: " + StringToHex2x(DecacryptedDataB8, False), Color.Black, False)
-        AddToRtb1("Decoded AsciiData: " + AsciiStr(DecacryptedDataB8), Color.Black, False)
+        AddToRtb1("Decoded HexData: " + StringToHex2x(DecryptedData, False), Color.Black, False)
+        AddToRtb1("Decoded AsciiData: " + AsciiStr(DecryptedData), Color.Black, False)
         '
-        Dim Typ As String = Chr(PlainB16(1)) 'Typ-Byte
+        Dim Typ As String = Chr(Block1B16(1)) 'Typ-Byte
         '
         Select Case Typ
             '
@@ -177,11 +170,11 @@ Partial Public Class pelsazoF
             ' 1 Byte Serien-Nummer-Prefix
             ' 4 Byte Serien-Nummer
             '
-            Case CallSign5 'Status-Request
+            Case CmdStatusRequest 'Status-Request
                 '
                 If CryptBytes <> 8 Then GoTo ERR_LEN '
                 '
-                Dim LevelP As Byte = PlainB16(2) 'Level-Byte
+                Dim LevelP As Byte = Block1B16(2) 'Level-Byte
                 '
                 Dim DeviceSNr As Int32
                 '
@@ -197,56 +190,56 @@ Partial Public Class pelsazoF
                         GoTo ERR_TYP '
                 End Select
                 '
-                DeviceSNr = Extract_DeviceSNr(3, PlainB16)
+                DeviceSNr = Extract_DeviceSNr(3, Block1B16)
                 '
-                Status5 = "" '
+                resp = "" '
                 ComSendReceiveActive = True '
                 DoEvents() '
                 '
-                For ct1n4 = 1 To 4
-                    ChkSum = domcom.Send_Command(LevelP, DeviceSNr, "R", -1, 0, 400, 0, False, False, False, False, False, Status5)
+                For k = 1 To 4
+                    rc = domcom.Send_Command(LevelP, DeviceSNr, "R", -1, 0, 400, 0, False, False, False, False, False, resp)
                     '
-                    Msg1 = "StatusRequest -> " + FUNCTIONS1.hex0(LevelP, 2) + "." + FUNCTIONS1.hex0(DeviceSNr, 8) + " - rc = " + CStr(ChkSum)
+                    Msg1 = "StatusRequest -> " + FUNCTIONS1.hex0(LevelP, 2) + "." + FUNCTIONS1.hex0(DeviceSNr, 8) + " - rc = " + CStr(rc)
                     AddToRtb1(Msg1, Color.DarkViolet, False)
                     '
-                    If ChkSum = 0 Then ' Status 0
-                        Status5 = "d" + Chr(PlainB16(2)) + Chr(PlainB16(3)) + Chr(PlainB16(4)) + Chr(PlainB16(5)) + Chr(PlainB16(6))
-                        Status5 = Status5 + Chr(PlainB16(7)) + Chr(PlainB16(8))
-                        Status5 = Status5 + PELSAZO_TypSNr5 + Chr(My.Application.Info.Version.Major And &HFF) + Chr(My.Application.Info.Version.Minor And &HFF)
-                        Udp1SendReturnData(udpSock1, Status5)
+                    If rc = 0 Then ' Status 0
+                        resp = "d" + Chr(Block1B16(2)) + Chr(Block1B16(3)) + Chr(Block1B16(4)) + Chr(Block1B16(5)) + Chr(Block1B16(6))
+                        resp = resp + Chr(Block1B16(7)) + Chr(Block1B16(8))
+                        resp = resp + PELSAZO_TypSNr5 + Chr(My.Application.Info.Version.Major And &HFF) + Chr(My.Application.Info.Version.Minor And &HFF)
+                        Udp1SendReturnData(udpSock1, resp)
                         Exit For
                     End If
                     pause(200) '
-                Next ct1n4
+                Next k
                 '
                 ComSendReceiveActive = False '
                 DoEvents() '
                 '
-            Case Passwd5 'IP-Einstellung
+            Case CmdSetIP 'IP-Einstellung
                 '
                 If CryptBytes <> 18 Then GoTo ERR_LEN '
                 '
-                Dim LevelLCR As Byte = PlainB16(2) 'Level-Byte
-                Dim DeviceSNr As Int32 = Extract_DeviceSNr(3, PlainB16)
+                Dim LevelP As Byte = Block1B16(2) 'Level-Byte
+                Dim DeviceSNr As Int32 = Extract_DeviceSNr(3, Block1B16)
                 '
-                If LevelLCR <> PELSAZO_Typ Or DeviceSNr <> PELSAZO_SNr Then Exit Function
+                If LevelP <> PELSAZO_Typ Or DeviceSNr <> PELSAZO_SNr Then Exit Function
                 '
-                Status5 = "p" + PELSAZO_TypSNr5 '
+                resp = "p" + PELSAZO_TypSNr5 '
                 '
-                For ct1n4 = 7 To 15 '
-                    Status5 = Status5 + Chr(PlainB16(ct1n4)) '
-                Next ct1n4
+                For k = 7 To 15 '
+                    resp = resp + Chr(Block1B16(k)) '
+                Next k
                 '
-                For ct1n4 = 1 To 3 '
-                    Status5 = Status5 + Chr(XorB16(ct1n4)) '
-                Next ct1n4
+                For k = 1 To 3 '
+                    resp = resp + Chr(Block2B16(k)) '
+                Next k
                 '
-                Udp1SendReturnData(udpSock1, Status5)
+                Udp1SendReturnData(udpSock1, resp)
                 '
                 'IP-Adresse, Subnetz-Maske und Gateway
-                LocalHostNewIP = CStr(PlainB16(7)) + "." + CStr(PlainB16(8)) + "." + CStr(PlainB16(9)) + "." + CStr(PlainB16(10))
-                LocalHostSubnetMask = CStr(PlainB16(11)) + "." + CStr(PlainB16(12)) + "." + CStr(PlainB16(13)) + "." + CStr(PlainB16(14))
-                LocalHostGateway = CStr(PlainB16(15)) + "." + CStr(XorB16(1)) + "." + CStr(XorB16(2)) + "." + CStr(XorB16(3))
+                LocalHostNewIP = CStr(Block1B16(7)) + "." + CStr(Block1B16(8)) + "." + CStr(Block1B16(9)) + "." + CStr(Block1B16(10))
+                LocalHostSubnetMask = CStr(Block1B16(11)) + "." + CStr(Block1B16(12)) + "." + CStr(Block1B16(13)) + "." + CStr(Block1B16(14))
+                LocalHostGateway = CStr(Block1B16(15)) + "." + CStr(Block2B16(1)) + "." + CStr(Block2B16(2)) + "." + CStr(Block2B16(3))
                 '
                 If LocalHostSubnetMask = "0.0.0.0" Then LocalHostSubnetMask = "255.255.255.0"
                 If LocalHostGateway = "0.0.0.0" Then LocalHostGateway = ""
@@ -260,8 +253,6 @@ Partial Public Class pelsazoF
                     AddToRtb1(Msg1, Color.DarkViolet, True)
                     Exit Function
                 End If
-                '
-                If LocalHostGateway = "" Then LocalHostGateway = "0.0.0.0"
                 '
                 WriteIniString(ITT_Inifile, "Settings", "IP_Address", LocalHostNewIP)
                 WriteIniString(ITT_Inifile, "Settings", "IP_SubnetMask", LocalHostSubnetMask)
@@ -288,12 +279,12 @@ Partial Public Class pelsazoF
                 NetworkStateChanged = True
                 itt4ConfigDone = True
 
-            Case Version5 'Version
+            Case CmdVersion 'Version
                 If CryptBytes <> 1 Then GoTo ERR_LEN '
-                Status5 = "v" + PELSAZO_TypSNr5 + Chr(My.Application.Info.Version.Major And &HFF) + Chr(My.Application.Info.Version.Minor And &HFF)
+                resp = "v" + PELSAZO_TypSNr5 + Chr(My.Application.Info.Version.Major And &HFF) + Chr(My.Application.Info.Version.Minor And &HFF)
                 'Major.Minor
-                Status5 = Status5 + StringS("0", 11)
-                Udp1SendReturnData(udpSock1, Status5)
+                resp = resp + StringS("0", 11)
+                Udp1SendReturnData(udpSock1, resp)
             Case Else
                 GoTo ERR_CMD '
         End Select
@@ -301,24 +292,24 @@ Partial Public Class pelsazoF
         Exit Function '
         '
 ERR_AES: 'Ungültiger AES-Block
-        Status5 = "AES"
+        resp = "AES"
         GoTo ERR_CMD_LEN '
         '
 ERR_TYP: '
-        Status5 = "TYP"
+        resp = "TYP"
         GoTo ERR_CMD_LEN '
         '
 ERR_LEN: '
-        Status5 = "LEN"
+        resp = "LEN"
         GoTo ERR_CMD_LEN '
         '
 ERR_CMD: 'Ungültiges Kommando
-        Status5 = "CMD" '
+        resp = "CMD" '
 ERR_CMD_LEN: '
         '
-        Status5 = "e" + PELSAZO_TypSNr5 + Status5 '
+        resp = "e" + PELSAZO_TypSNr5 + resp '
         '
-        Udp1SendReturnData(udpSock1, Status5) '
+        Udp1SendReturnData(udpSock1, resp) '
         '
 ExitHandleUdp1Data:
         Exit Function '
@@ -401,14 +392,14 @@ Private Function TcpSendReturnData(ByVal xsock As winsock, ByVal sData As String
     Dim DataLen, BlocksPerString, ix, jx, CryptBytes, crc_h, crc_l As Int32
     Dim crc16 As Short
     Dim PlainB16(15) As Byte
-    Dim KeyName, RT3, TmpS, Msg1 As String
+    Dim AesKey, Frame, Msg1 As String
     On Error GoTo errHandler
     '
     'Key erzeugen
     If AESKey32 = "" Then
-        KeyName = AES(False) ' Passwort ermitteln
+        AesKey = AES(False) ' Passwort ermitteln
     Else
-        KeyName = AESKey16
+        AesKey = AESKey16
     End If
     '
     'zu sendende Daten aufbereiten (Beliebig lang(DataLen))
@@ -420,20 +411,19 @@ Private Function TcpSendReturnData(ByVal xsock As winsock, ByVal sData As String
         CryptBytes = Len(sData)
     End While
     '
-    Dim ct1n4 As Int32
+    Dim BlockNr As Int32
     'crc16 
     crc16 = 0
     BlocksPerString = (CryptBytes \ 15)
     '
     'cmd string  (2 Byte)
-    RT3 = Chr(2) + Chr(BlocksPerString * 16 + 2)
+    Frame = Chr(2) + Chr(BlocksPerString * 16 + 2)
     '
     'cmd string Data (n Bytes)
-    TmpS = ""
     '
     For ix = 1 To CryptBytes Step 15
-        ct1n4 = ct1n4 + 1
-        If ct1n4 = BlocksPerString Then
+        BlockNr = BlockNr + 1
+        If BlockNr = BlocksPerString Then
             PlainB16(0) = 16 + DataLen
         Else
             PlainB16(0) = 15
@@ -444,12 +434,11 @@ Private Function TcpSendReturnData(ByVal xsock As winsock, ByVal sData As String
         Next jx
         'PlainB16(0) = Length
         'create Cipher AES-block
-        AES.Encrypt4(PlainB16, KeyName, 10)
+        AES.Encrypt4(PlainB16, AesKey, 10)
         'setup cmd_str
         For jx = 0 To 15
             '
-            RT3 = RT3 + Chr(PlainB16(jx))
-            TmpS = TmpS + hex0(PlainB16(jx), 2)
+            Frame = Frame + Chr(PlainB16(jx))
             '
             crc16 = M16C_crc16(PlainB16(jx), crc16)
         Next jx
@@ -461,12 +450,12 @@ Private Function TcpSendReturnData(ByVal xsock As winsock, ByVal sData As String
     crc_h = valHexStrB(Mid(crc4x, 1, 2))
     crc_l = valHexStrB(Mid(crc4x, 3, 2))
     '
-    RT3 = RT3 + Chr(crc_l) + Chr(crc_h) + Chr(3)
+    Frame = Frame + Chr(crc_l) + Chr(crc_h) + Chr(3)
     '
-    Msg1 = "TcpSendReturnData - DataLen: " + CStr(Len(RT3))
+    Msg1 = "TcpSendReturnData - DataLen: " + CStr(Len(Frame))
     AddToRtb3(Msg1, Color.DarkViolet, False) '
     '
-    xsock.SendData(RT3) '
+    xsock.SendData(Frame) '
     '
 NEXT_LINE_AFTER_ERROR:
     Exit Function
@@ -479,8 +468,6 @@ AddToRtb3(Msg1, Color.DarkViolet, True) '
 Resume NEXT_LINE_AFTER_ERROR
 End Function
 '
-#End Region
-#Region "dom1"
 #End Region
 '
 End Class

@@ -25,10 +25,10 @@ Partial Public Class pelsazoF
         On Error GoTo xErrTcpHandleData
         Dim datalen As Integer = Len(xdata)
         Dim addlen, blkcnt, blki, blks, i, j As Integer
-        Dim tmp1, tmp2, tmp3 As Boolean
+        Dim IP_config_has_changed, NetworkChangedOK, NewKeySaved As Boolean
         Dim nr, s, resp, tmpAESKey As String
         Dim tmpIP_Add, tmpIP_Mask, tmpIP_Gtw, errmsg, errmsg1 As String
-        Dim tmpTypSNr, tmpDB2ServerName, tmpHostKey As String
+        Dim tmpSNr8, tmpDB2ServerName, tmpDBHost As String
         Dim tmpByt1, tmpByt2, tmpByt3, tmpByt4, tmpdata As String
         Dim tb3, tb4 As Integer
         addlen = datalen - 5
@@ -216,10 +216,10 @@ Partial Public Class pelsazoF
                                     j = InStr(tmpByt2, ";")
                                     If j > 1 AndAlso j < Len(tmpByt2) Then
                                         tmpDB2ServerName = Mid(tmpByt2, 1, j - 1)
-                                        tmpHostKey = Mid(tmpByt2, j + 1)
-                                        If ELS_DB_SERV <> tmpDB2ServerName OrElse tmpHostKey <> ELS_DB_HOST Then
+                                        tmpDBHost = Mid(tmpByt2, j + 1)
+                                        If ELS_DB_SERV <> tmpDB2ServerName OrElse tmpDBHost <> ELS_DB_HOST Then
                                             ELS_DB_SERV = tmpDB2ServerName
-                                            ELS_DB_HOST = tmpHostKey
+                                            ELS_DB_HOST = tmpDBHost
                                             WriteIniString(ITT_Inifile, "Settings", "ELS_SQLservername", ELS_DB_SERV)
                                             WriteIniString(ITT_Inifile, "Settings", "ELS_DatabaseHost", ELS_DB_HOST)
                                         End If
@@ -480,8 +480,7 @@ Partial Public Class pelsazoF
                                         PSrvPort = tmpPSrvPort
                                         PSrvIPData4 = StringC(Chr(0), 4)
                                         If IPF.IsIpAddr(PSrvIPData) Then
-                                            tmpByt1 = IPF.IpToString4Hex(PSrvIPData)
-                                            PSrvIPData4 = Hex2StringToString(tmpByt1)
+                                            PSrvIPData4 = Hex2StringToString(IPF.IpToString4Hex(PSrvIPData))
                                         End If
                                         tmpByt1 = hex0(PSrvPort, 4)
                                         PSrvPort2 = Chr(valHexStrB(Mid(tmpByt1, 1, 2)))
@@ -494,7 +493,7 @@ Partial Public Class pelsazoF
                                         WriteIniString(ITT_Inifile, "Settings", "PELSAZO_Key", tmpdata)
                                         AESKey16 = tmpAESKey16
                                         AESKey32 = tmpAESKey32
-                                        tmp3 = True
+                                        NewKeySaved = True
                                         tmpAESKey16 = ""
                                         tmpAESKey32 = ""
                                     End If
@@ -526,7 +525,7 @@ Partial Public Class pelsazoF
                                         IP_SubnetMask = tmpIP_SubnetMask
                                         IP_Gateway = tmpIP_Gateway
                                         errmsg1 = ""
-                                        tmp2 = ChangeIP(LocalHostIP, IP_Address, IP_SubnetMask, IP_Gateway, tmp1, errmsg1)
+                                        NetworkChangedOK = ChangeIP(LocalHostIP, IP_Address, IP_SubnetMask, IP_Gateway, IP_config_has_changed, errmsg1)
                                         If errmsg1 <> "" Then
                                             AddToRtb3(errmsg1, Color.DarkViolet, True)
                                         End If
@@ -538,15 +537,12 @@ Partial Public Class pelsazoF
                                         WriteIniString(ITT_Inifile, "Settings", "IP_Address", IP_Address)
                                         WriteIniString(ITT_Inifile, "Settings", "IP_SubnetMask", IP_SubnetMask)
                                         WriteIniString(ITT_Inifile, "Settings", "IP_Gateway", IP_Gateway)
-                                        tmpByt2 = IPF.IpToString4Hex(IP_Address)
-                                        tmpByt3 = IPF.IpToString4Hex(IP_SubnetMask)
-                                        tmpByt4 = IPF.IpToString4Hex(IP_Gateway)
-                                        IP_Address4 = Hex2StringToString(tmpByt2)
-                                        IP_SubnetMask4 = Hex2StringToString(tmpByt3)
-                                        IP_Gateway4 = Hex2StringToString(tmpByt4)
-                                        If tmp2 = True Then
+                                        IP_Address4 = Hex2StringToString(IPF.IpToString4Hex(IP_Address))
+                                        IP_SubnetMask4 = Hex2StringToString(IPF.IpToString4Hex(IP_SubnetMask))
+                                        IP_Gateway4 = Hex2StringToString(IPF.IpToString4Hex(IP_Gateway))
+                                        If NetworkChangedOK = True Then
                                             LocalHostIP = IP_Address
-                                            If tmp1 = True Then
+                                            If IP_config_has_changed = True Then
                                                 errmsg = lg(26) & " -> " & IP_Address & " - " & IP_SubnetMask & " - " & IP_Gateway
                                                 errmsg = errmsg & vbNewLine & "(" & lg(27) & ")"
                                                 MsgBox1(errmsg, MsgBoxStyle.Exclamation, "")
@@ -559,7 +555,7 @@ Partial Public Class pelsazoF
                                     itt4ConfigDone = True
                                 End If
                                 Dim nTick As Integer = Get_TickCount()
-                                If tmp3 = False Then
+                                If NewKeySaved = False Then
                                     If LastLogoutTickCount > nTick OrElse nTick - LastLogoutTickCount > 60000 Then
                                         CheckElsIttConfig = True
                                     End If
@@ -664,7 +660,7 @@ Partial Public Class pelsazoF
                                         GoTo xT901
                                 End Select
                                 tmpDeviceSNr = Extract_DeviceSNr(8, tmpc)
-                                tmpTypSNr = hex0(tmpDeviceSNr, 8)
+                                tmpSNr8 = hex0(tmpDeviceSNr, 8)
                                 tmpDialogTyp2 = hex0(tmpc(12), 2)
                                 Select Case tmpDialogTyp2
                                     Case "01"
@@ -681,7 +677,7 @@ Partial Public Class pelsazoF
                                 End Select
                                 tmpByt3 = Chr(tmpDeviceTyp)
                                 For i = 1 To 8 Step 2
-                                    tmpByt3 = tmpByt3 & Chr(valHexStrB(Mid(tmpTypSNr, i, 2)))
+                                    tmpByt3 = tmpByt3 & Chr(valHexStrB(Mid(tmpSNr8, i, 2)))
                                 Next
                                 resp = "s" & PELSAZO_TypSNr5 & tmpByt3 & Chr(tmpc(12)) & Chr(tmpc(13))
                                 TcpSendReturnData(tcpSocket, resp)
@@ -738,7 +734,6 @@ Partial Public Class pelsazoF
 
                             'neuere/ältere Version?
                             resp = "u" & PELSAZO_TypSNr5 & Chr(My.Application.Info.Version.Major And 255) & Chr(My.Application.Info.Version.Minor And 255)
-                            resp = resp & ""
                             resp = resp & StringS("0", 11) & Chr(0) & Chr(0)
                             TcpSendReturnData(tcpSocket, resp)
                             Exit Function

@@ -84,10 +84,6 @@ Partial Public Class pelsazoF
     Private SendConnectedDone As Boolean
     Private RestartErrorMsgDone As Boolean
     Private FormShownDone As Boolean
-    ''' <summary>
-    ''' In VB every name in this list takes the trailing As Boolean, so all five are Boolean and
-    ''' start as False.
-    ''' </summary>
     Private comTimerActive, HandleEventDataActive, ComSendReceiveActive, HandleTcpDataActive, ComStatusPolling2Active As Boolean
     Private CheckElsIttConfig As Boolean
     Private GetDeviceEventsFirstTime As Boolean
