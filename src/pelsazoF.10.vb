@@ -12,10 +12,6 @@ Imports skwsock4
 Partial Public Class pelsazoF
     Inherits System.Windows.Forms.Form
 
-#Region "UserVar"
-
-#End Region
-
 #Region "UserFunctionsL0"
 
     ''' <summary>
@@ -31,9 +27,9 @@ Partial Public Class pelsazoF
         'Returns:    -
         '******************************************************************************
         Dim nByte As Integer
-        Dim Ok As Boolean
+        Dim IsITTCommand As Boolean
         Dim IsTooMuchBytes As Boolean
-        Dim c As String
+        Dim EncodedResult As String
         Dim sErr As String
         Dim Result As String
         Dim ModuloNr As Integer = -1
@@ -44,10 +40,10 @@ Partial Public Class pelsazoF
         ComSendReceiveActive = True
 
         Result = ""
-        HandleUdp2Data(udp2Data, Ok, Result)
-        ' Ok means the answer was produced locally, so the waits and port access are skipped and
-        ' Result is sent directly.
-        If Ok Then GoTo SendAnswer
+        HandleUdp2Data(udp2Data, IsITTCommand, Result)
+        ' IsITTCommand means the answer was produced locally, so the waits and port access are
+        ' skipped and Result is sent directly.
+        If IsITTCommand Then GoTo SendAnswer
         '-------------------------------------------------------
 WaitForComStatusPolling2:
         '-------------------------------------------------------
@@ -100,7 +96,7 @@ WaitForHandleTrsDataActive4:
         Result = ""
         ' Stays True unless the exact expected length arrives, so a timeout or a cancel counts as
         ' a failed reply.
-        Dim EndReceived As Boolean = True
+        Dim ReplyIncomplete As Boolean = True
         PassThroughTimer(ALIVE_INTERVAL_5, 1)
         While PassThroughTimer(0, 2) = False
             Thread.Sleep(4)
@@ -130,7 +126,7 @@ WaitForHandleTrsDataActive4:
                     ' The match must be exact. If one read jumps past ModuloNr, the loop runs
                     ' until the timer expires and the reply is reported as too much or less bytes.
                     If nByte = ModuloNr Then
-                        EndReceived = False
+                        ReplyIncomplete = False
                         Exit While
                     End If
                 End If
@@ -143,7 +139,7 @@ WaitForHandleTrsDataActive4:
             AddToRtb2(sErr, Color.Red, True)
             GoTo ExitThread
         End If
-        If EndReceived Then
+        If ReplyIncomplete Then
             ' Nothing at all received is reported as a timeout rather than a length error.
             If nByte = 0 Then
                 sErr = using1I("COM# - Timeout while waiting for answer", DEVICE_COM_A)
@@ -155,7 +151,7 @@ WaitForHandleTrsDataActive4:
         End If
 
 SendAnswer:
-        c = Encode_1_15(Result)
+        EncodedResult = Encode_1_15(Result)
 
         AddToRtb2(using1I("COM# - Sending answer to ", DEVICE_COM_A) & udpSock2.RemoteHostIP & ":" & udpSock2.RemotePort, Color.DarkViolet, False)
         AddToRtb2("------------------------------------------------------------------------------------", Color.Black, False)
@@ -163,7 +159,7 @@ SendAnswer:
         '********************************************************
         '* Send Answer
         '********************************************************
-        udpSock2.SendData(c)
+        udpSock2.SendData(EncodedResult)
         '********************************************************
 ExitThread:
         ' Reached on success, error and cancel alike, so the flag is always released here.
@@ -186,11 +182,10 @@ ExitThread:
         '******************************************************************************
         Static xError As Boolean
         Dim rx, sbuf, msg1, IType, iNr As String
-        Dim msg2, PrevIType, PrevINr As String
+        Dim PrevIType, PrevINr As String
         Dim nByte, Timeout As Integer
         Dim IsTooMuchBytes As Boolean
         Dim WaitCycle0 As Boolean
-        Dim IsOneByteExpected As Boolean
 
         ' Only set before the loop, so the last accepted transponder survives across cycles and
         ' error restarts.
@@ -204,14 +199,12 @@ BeginCycle0:                                              'Stage = 0: Waiting fo
         '----------------------------------------------------------------------------------
         rx = "" 'Received string from port
         msg1 = "" 'Result for stage 1
-        msg2 = "" 'Result for stage 2
         IType = ""
         iNr = ""
         nByte = 0 'Number of bytes read
         Timeout = 0
         WaitCycle0 = True
         IsTooMuchBytes = False
-        IsOneByteExpected = False
         '----------------------------------------------------------------------------------
         While 1
             If PELSAZO1.xcom2.InBufferCount > 0 Then
@@ -286,7 +279,7 @@ BeginCycle0:                                              'Stage = 0: Waiting fo
         ' Characters 1-2 are the type, 3-10 the number and 11-12 the device flag.
         IType = Mid(msg1, 1, 2)
         iNr = Mid(msg1, 3, 8)
-        Dim TrsDevice As Boolean = IIf(Mid(msg1, 11, 2) = "01", True, False)
+        Dim TrsDevice As Boolean = (Mid(msg1, 11, 2) = "01")
 
         ' Only type "0C" is handled.
         If IType <> "0C" Then
@@ -415,7 +408,6 @@ ReceiveError2:
         Dim ActTime As Integer = hh * 60 * 60 + mm * 60 + ss
         '****************************************
         If RecTime > ActTime Then ActTime = ActTime + 86400
-        Dim tdif As Integer = ActTime - RecTime
         ' Four hex digits become two characters, high byte first.
         rx = hex0(ActTime - RecTime, 4)
         tx = ""
@@ -468,8 +460,8 @@ KillSocket:
 ErrorHandler:
         Dim ErrType As Integer = Err.Number And &HFFFF
         ' Error &H274D is logged with False as the last argument, and every other error with True.
-        Dim b As Boolean = IIf(ErrType = &H274D, False, True)
-        AddToRtb2("SendPSrvAlive - Error: " & ErrType & " - " & Err.Description, Color.Red, b)
+        Dim LogAnyway As Boolean = (ErrType <> &H274D)
+        AddToRtb2("SendPSrvAlive - Error: " & ErrType & " - " & Err.Description, Color.Red, LogAnyway)
         Resume KillSocket
     End Function
 
@@ -484,17 +476,13 @@ ErrorHandler:
         '******************************************************************************
         Dim xsock As xsock
         Dim xbuf(15) As Byte
-        Dim sHx As String
-        Dim sErr As String
         Dim sbuf As String
         Dim Result As String
-        Dim StartBlock As Integer
+        Dim BlockCnt As Integer
         Dim ModuloNeeded As Integer
         '****************************************
         WaitRequired = False
         '****************************************
-        sHx = ""
-        sErr = ""
         Result = ""
         xsock = Nothing
         '****************************************
@@ -509,43 +497,40 @@ ErrorHandler:
         '****************************************
         'Encode data
         '****************************************
-        Dim nit As Integer = Len(sData)
+        Dim DataLeft As Integer = Len(sData)
         ' Pad the data with Chr(0) to a multiple of 15: 8 bytes become 15 (one block), 20 become
         ' 30 (two blocks). Empty data stays empty, so only the status byte is sent.
-        Dim LenLen As Integer = nit
-        While LenLen Mod 15 <> 0
+        Dim PaddedLen As Integer = DataLeft
+        While PaddedLen Mod 15 <> 0
             sData = sData & Chr(0)
-            LenLen = Len(sData)
+            PaddedLen = Len(sData)
         End While
         '****************************************
         Result = Chr(xstat)
         '****************************************
-        StartBlock = LenLen \ 15
+        BlockCnt = PaddedLen \ 15
         '****************************************
-        For i = 1 To LenLen Step 15
+        For i = 1 To PaddedLen Step 15
             '################################
             ModuloNeeded = ModuloNeeded + 1
             ' Each 16-byte block is a length byte plus 15 data bytes. The final block's length
             ' byte is 16 plus the data left, and the others get 15. For 20 bytes, block 1 gets 15
-            ' (nit drops to 5) and block 2 gets 21. For 8 bytes, the only block gets 24.
-            If ModuloNeeded = StartBlock Then
-                xbuf(0) = 16 + nit
+            ' (DataLeft drops to 5) and block 2 gets 21. For 8 bytes, the only block gets 24.
+            If ModuloNeeded = BlockCnt Then
+                xbuf(0) = 16 + DataLeft
             Else
                 xbuf(0) = 15
-                nit = nit - 15
+                DataLeft = DataLeft - 15
             End If
-            If DO_DEBUGMODE Then sHx = sHx & hex0(xbuf(0), 2)
             '################################
             For j = 0 To 14
                 xbuf(j + 1) = Asc(Mid(sData, i + j, 1))
-                If DO_DEBUGMODE Then sHx = sHx & hex0(xbuf(j + 1), 2)
             Next j
             ' Each block is encrypted in place and appended. The total sent is 1 status byte plus
             ' 16 per block, e.g. 33 bytes for 20 data bytes.
             AES.Encrypt4(xbuf, AESKey16, 10)
             For j = 0 To 15
                 Result = Result & Chr(xbuf(j))
-                If DO_DEBUGMODE Then sErr = sErr & hex0(xbuf(j), 2)
             Next j
         Next i
         '****************************************

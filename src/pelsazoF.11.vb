@@ -131,7 +131,7 @@ Partial Public Class pelsazoF
                 If stb1.Items(3).Text <> "Ok" Then
                     stb1.Items(3).ForeColor = Color.Black
                     stb1.Items(3).Text = "Ok"
-                    zeit = CStr(lg(57))
+                    zeit = lg(57)
                     stb1.Items(3).ToolTipText = zeit
                 End If
             Else
@@ -151,7 +151,7 @@ Partial Public Class pelsazoF
             If PSrvConDone = True AndAlso PSrvConOk <> pc4ConOkOld Then
                 If PSrvConOk = True Then
                     If touchscreenF.lbl4.Text = lg(58) Then
-                        zeit = CStr(lg(57))
+                        zeit = lg(57)
                         touchscreenF.SetErrorLabel("", False, False)
                         touchscreenF.SetInfoLabel(zeit, ALIVE_INTERVAL_5, 24)
                         pc4ConOkOld = PSrvConOk
@@ -303,7 +303,7 @@ Partial Public Class pelsazoF
                                         ' call fails.
                                         On Error Resume Next
                                         Set_PicDbSrv_Visible = 1
-                                        Dim b As Boolean = els4db1.Check_ElsIttConfig(msg)
+                                        Dim CheckOk As Boolean = els4db1.Check_ElsIttConfig(msg)
                                         Set_PicDbSrv_Visible = 0
                                         errNr = Err.Number
                                         errMsg = Err.Description
@@ -316,7 +316,7 @@ Partial Public Class pelsazoF
                                         End If
 
                                         CheckStammNrActive = False
-                                        If b = True Then
+                                        If CheckOk = True Then
                                             DisplayDebugMsg(msg, False)
                                         Else
                                             DisplayDebugMsg(msg, True)
@@ -360,7 +360,7 @@ Partial Public Class pelsazoF
                                     CheckStammNrActive = True
                                     On Error Resume Next
                                     Set_PicDbSrv_Visible = 1
-                                    Dim b As Boolean = els4db1.Check_NextStammNr(ElsCheckStammNr, msg, "", "")
+                                    Dim CheckOk As Boolean = els4db1.Check_NextStammNr(ElsCheckStammNr, msg, "", "")
                                     Set_PicDbSrv_Visible = 0
                                     errNr = Err.Number
                                     errMsg = Err.Description
@@ -373,7 +373,7 @@ Partial Public Class pelsazoF
                                     End If
 
                                     CheckStammNrActive = False
-                                    If b = True Then
+                                    If CheckOk = True Then
                                         DisplayDebugMsg(msg, False)
                                     Else
                                         DisplayDebugMsg(msg, True)
@@ -505,7 +505,7 @@ Partial Public Class pelsazoF
                         Dim cnr As Integer = 1
                         On Error Resume Next
                         Set_PicDbSrv_Visible = 1
-                        Dim b As Boolean = els4db1.Check_NextStammNr(cnr, msg, "0C", "00000001")
+                        Dim CheckOk As Boolean = els4db1.Check_NextStammNr(cnr, msg, "0C", "00000001")
                         Set_PicDbSrv_Visible = 0
                         errNr = Err.Number
                         errMsg = Err.Description
@@ -517,7 +517,7 @@ Partial Public Class pelsazoF
                             MsgBox1(msg2, MsgBoxStyle.Exclamation, "")
                         End If
 
-                        If b = False Then DisplayDebugMsg(msg, True) Else DisplayDebugMsg(msg, False)
+                        If CheckOk = False Then DisplayDebugMsg(msg, True) Else DisplayDebugMsg(msg, False)
 
                         CheckStammNrActive = False
                     End If
@@ -691,7 +691,7 @@ Partial Public Class pelsazoF
 
     End Sub
 
-    Private Sub udp2Timer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles udpTimer2.Tick
+    Private Sub udpTimer2_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles udpTimer2.Tick
 
         Static udp10002link As Boolean
 

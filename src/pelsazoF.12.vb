@@ -6,9 +6,6 @@ Imports Microsoft.VisualBasic.Compatibility.VB6
 Partial Public Class pelsazoF
 	Inherits System.Windows.Forms.Form
 
-#Region "Declarations"
-#End Region
-
 #Region "Delegate-Objects (declarations)"
 
 	Public Delegate Sub AddRtbCallback0(ByVal txt As String, ByVal SelCol As System.Drawing.Color, ByVal WriteLogFileAnyway As Boolean)
@@ -54,11 +51,11 @@ Partial Public Class pelsazoF
 		End If
 
 		' The last two characters of TimeString are the seconds, e.g. 37 \ 5 = slot 7.
-		Dim x As Integer = CInt(Microsoft.VisualBasic.Right(TimeString, 2)) \ 5 ' i.e. every 5 seconds
-		If Not TcpCheckArray(x) Then
+		Dim Slot As Integer = CInt(Microsoft.VisualBasic.Right(TimeString, 2)) \ 5 ' i.e. every 5 seconds
+		If Not TcpCheckArray(Slot) Then
 			' Entering a new slot clears all the others, so the same slot fires again next minute.
 			Array.Clear(TcpCheckArray, 0, TcpCheckArray.Length)
-			TcpCheckArray(x) = True
+			TcpCheckArray(Slot) = True
 			If tcpListenerSocket.SocketState <> skwsock4.winsock.SocketStateEnum.Listening Then
 				If tcpListenerSocket.SocketState <> skwsock4.winsock.SocketStateEnum.Closed Then tcpListenerSocket.xClose()
 				tcpListenerSocket = Nothing

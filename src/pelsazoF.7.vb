@@ -43,8 +43,8 @@ Partial Public Class pelsazoF
 	Private Sub HandleEventData(ByVal EventData As String)
 		'
 		Dim EventBlock(10) As Byte
-		Dim eEventBlock, eKarteInfo, eName, eVorname, eKartenNr, xName2 As String
-		Dim j, i0, ii As Integer
+		Dim eEventBlock, eKarteInfo, eName, eVorname, eKartenNr As String
+		Dim j, EventCode, ii As Integer
 		Dim tBookLeser As Boolean
 		Dim ODBCrows As Integer, ODBCeof As Boolean
 		'
@@ -80,9 +80,9 @@ Partial Public Class pelsazoF
 				'
 				For j = 1 To 10 : EventBlock(j) = Asc(Mid$(RawEventBlock, j, 1)) : Next j
 				' Byte 1 is the event code. Codes outside the list below produce no output at all.
-				i0 = EventBlock(1)
+				EventCode = EventBlock(1)
 				'
-				Select Case i0
+				Select Case EventCode
 				Case 116, 117, 118, 119, 120, 121, 122, 123, _
 				124, 125, 126, 127, _
 				128, 129, 130, 131, 206
@@ -125,7 +125,7 @@ Partial Public Class pelsazoF
 						Hex_03_to_16 = Hex_03_to_16 & hex0(EventBlock(j), 2)
 					Next j
 					'
-					eEventBlock = str0(i0, 3) & " - " & DatumZeit & " - " & Hex_01_02 & "." & Hex_03_to_16
+					eEventBlock = str0(EventCode, 3) & " - " & DatumZeit & " - " & Hex_01_02 & "." & Hex_03_to_16
 					AddToRtb2(eEventBlock, Color.Blue, False)
 					'
 					'
@@ -136,10 +136,9 @@ Partial Public Class pelsazoF
 						Dim xFields$ = "StammNr"
 						Dim xWhere$ = using2S("where TransponderTyp='#' and TransponderSNr='#'", Hex_01_02, Hex_03_to_16)
 						xID_Zeile = ""
-						' xEOF signals a query failure, not an empty result. Exit For then
-						' abandons the remaining blocks of this chunk.
-						Dim xEOF As Boolean : Dim xStammNr As Integer = valI(.ODBC_Get_Field(xTable, xFields, xWhere, xEOF, xID_Zeile, False))
-						If xEOF Then
+						' Exit For after a failed query abandons the remaining blocks of this chunk.
+						Dim xDbError As Boolean : Dim xStammNr As Integer = valI(.ODBC_Get_Field(xTable, xFields, xWhere, xDbError, xID_Zeile, False))
+						If xDbError Then
 							AddToInfoLabel(xID_Zeile, -1, 8) 'Fehler ODBC_Get_Field
 							DisplayDebugMsg(xID_Zeile, True) : RestartErrorMsg = lg(28)
 							Exit For
@@ -226,7 +225,7 @@ Partial Public Class pelsazoF
 						Select Case ReplaceNameInfoOnAccess
 						Case 0 'ITT_Vorname_Name (default)
 							If eVorname <> "" Then
-								xName2 = eVorname & " " & eName : eName = xName2
+								eName = eVorname & " " & eName
 							End If
 						Case 1, 2, 3 'Personalinfo
 							eName = eKarteInfo
@@ -234,12 +233,12 @@ Partial Public Class pelsazoF
 							eName = "--------"
 						End Select
 						If eKartenNr <> "" Then
-							xName2 = karte & ": " & eKartenNr : eName = AddByCrLf(eName, xName2)
+							eName = AddByCrLf(eName, karte & ": " & eKartenNr)
 						End If
 					End If
 					'
 					'
-					Select Case i0
+					Select Case EventCode
 					' Codes 116-127 replace the holder text completely. Codes 128-131 and 206 keep
 					' the holder and append the device message.
 					Case 116
@@ -311,7 +310,7 @@ Partial Public Class pelsazoF
 						eName = eName & vbCrLf & vbCrLf & ITT_DEVICE_DESC & vbCrLf & lg(95)
 					End Select
 					'
-					If i0 = 128 Then
+					If EventCode = 128 Then
 						AddToMiddleLabel(eName, 2500, False, Color.Blue)
 					Else
 						AddToMiddleLabel(eName, 2500, False, Color.Red)

@@ -15,44 +15,42 @@ Imports GenTrsData.UNION_STRUCTS
 Partial Public Class pelsazoF
   Inherits System.Windows.Forms.Form
 
-  Private at As Integer
-
   Private Function HandleTrsData(ByVal tTyp2 As String, ByVal tSNr8 As String, ByVal objPwdOk As Boolean) As Boolean
-    Dim Err_Renamed, rs, s1, s2, s3, myCmd1, Fields, LockStatus, ValidFrom, ValidTo, DtNew, NameInfo, DayText, x_POS, sSql, Help1, EventText, Trs1() As String
-    Dim i1, i2, xAentFeld, DtAct, rc, StammNr, Pd, Pb, Pi, IntData As Integer
-    Dim Err_Flag, Flg_1, Flg_2, dc, InpFlag, NotValid, UpdFlag, Logout_Flag, CurrentlyValid, ProgRequired As Boolean
+    Dim DebugMsg, xTable, s1, s2, s3, myCmd1, Fields, LockStatus, ValidFrom, ValidTo, DtNew, NameInfo, DayText, MsgText, sSql, Help1, EventText, Trs1() As String
+    Dim RowCnt, FieldCnt, xAentFeld, DtAct, rc, StammNr, Pd, RecordCnt, Pi, IntData As Integer
+    Dim Err_Flag, Flg_1, Flg_2, NoMoreData, CheckOk, NotValid, UpdFlag, AccessOk, CurrentlyValid, ProgRequired As Boolean
     Dim values(,) As String
-    Dim Zz As clsOdbc4
+    Dim OdbcCon As clsOdbc4
     ReDim Trs1(12)
     DisableScreenSaver()
-    Zz = itt4db2.OdbcConITT
-    rs = "quadalin.ITT_Stamms"
+    OdbcCon = itt4db2.OdbcConITT
+    xTable = "quadalin.ITT_Stamms"
     Fields = "StammNr"
     ' Single quotes are doubled because type and serial are placed inside quoted literals in the
     ' where clause.
     sSql = using2S("where TransponderTyp='#' and TransponderSNr='#'", Replace(tTyp2, "'", "''"), Replace(tSNr8, "'", "''"))
-    Err_Renamed = ""
-    StammNr = valI(Zz.ODBC_Get_Field(rs, Fields, sSql, Err_Flag, Err_Renamed, False))
+    DebugMsg = ""
+    StammNr = valI(OdbcCon.ODBC_Get_Field(xTable, Fields, sSql, Err_Flag, DebugMsg, False))
     If Err_Flag Then
-      AddToInfoLabel(Err_Renamed, -1, 8)
-      DisplayDebugMsg(Err_Renamed, True)
+      AddToInfoLabel(DebugMsg, -1, 8)
+      DisplayDebugMsg(DebugMsg, True)
       RestartErrorMsg = lg(28)
       Exit Function
     End If
-    DisplayDebugMsg(Err_Renamed, False)
+    DisplayDebugMsg(DebugMsg, False)
 ' Re-entered by GoTo with StammNr = 0 when TrsProgData has no row, so the ELS lookup below runs
 ' again.
 CHK_NEXT_STAMM:
     If StammNr = 0 Then
       ' StammNr is set to 1 before the ELS lookup; -1 from here on marks a lookup that failed.
       StammNr = 1
-      Err_Renamed = ""
-      x_POS = using2S(lg(30), tTyp2, tSNr8)
+      DebugMsg = ""
+      MsgText = using2S(lg(30), tTyp2, tSNr8)
       If ElsConOk Then
-        x_POS = x_POS & ControlChars.CrLf & ControlChars.CrLf & lg(41) & "..."
-        AddToMiddleLabel(x_POS, 4000, False, Color.DarkViolet)
+        MsgText = MsgText & ControlChars.CrLf & ControlChars.CrLf & lg(41) & "..."
+        AddToMiddleLabel(MsgText, 4000, False, Color.DarkViolet)
       Else
-        AddToMiddleLabel(x_POS, 4000, False, Color.DarkViolet)
+        AddToMiddleLabel(MsgText, 4000, False, Color.DarkViolet)
         'return via event to domcom
         EventText = BuildEventString(129, tTyp2, tSNr8)
         ' Without an ELS connection nothing more can be looked up, so only the not-found event 129
@@ -61,42 +59,42 @@ CHK_NEXT_STAMM:
       End If
       Dim objElsDb As New clsEls4DB
       Set_PicDbSrv_Visible = 1
-      InpFlag = objElsDb.Check_NextStammNr(StammNr, Err_Renamed, tTyp2, tSNr8)
+      CheckOk = objElsDb.Check_NextStammNr(StammNr, DebugMsg, tTyp2, tSNr8)
       Set_PicDbSrv_Visible = 0
       ' Flg_2 records that the ELS lookup has already run; the check before the GoTo back to
       ' CHK_NEXT_STAMM reads it, so the lookup runs at most once per call.
       Flg_2 = True
-      If InpFlag = False Then
-        DisplayDebugMsg(Err_Renamed, True)
-        x_POS = "Error: Query transponder in ELS database.!"
-        AddToRtb2(x_POS, Color.Red, False)
-        x_POS = using2S(lg(30), tTyp2, tSNr8) & ControlChars.CrLf & ControlChars.CrLf
-        x_POS = x_POS & lg(29)
-        AddToMiddleLabel(x_POS, 4000, False, Color.DarkViolet)
+      If CheckOk = False Then
+        DisplayDebugMsg(DebugMsg, True)
+        MsgText = "Error: Query transponder in ELS database.!"
+        AddToRtb2(MsgText, Color.Red, False)
+        MsgText = using2S(lg(30), tTyp2, tSNr8) & ControlChars.CrLf & ControlChars.CrLf
+        MsgText = MsgText & lg(29)
+        AddToMiddleLabel(MsgText, 4000, False, Color.DarkViolet)
         xWait2 = 2000
         StammNr = -1
       Else
-        DisplayDebugMsg(Err_Renamed, False)
+        DisplayDebugMsg(DebugMsg, False)
       End If
       If StammNr = -1 Then
         Fields = "Name,Vorname,KartenNr"
         sSql = using2S("where TransponderTyp='#' and TransponderSNr='#'", Replace(tTyp2, "'", "''"), Replace(tSNr8, "'", "''"))
-        i1 = 1 : i2 = 3
-        ReDim values(i1, i2)
+        RowCnt = 1 : FieldCnt = 3
+        ReDim values(RowCnt, FieldCnt)
         ' A holder that failed the lookup may still be listed as deleted; the name shown comes
         ' from that table.
-        If Zz.ODBC_ReadXRowsXFields("quadalin.DeletedStamms", Fields, sSql, "", i2, i1, values, 0, Pb, dc, Err_Renamed, 0, 0) = False Then
-          AddToInfoLabel(Err_Renamed, -1, 8)
-          DisplayDebugMsg(Err_Renamed, True)
+        If OdbcCon.ODBC_ReadXRowsXFields("quadalin.DeletedStamms", Fields, sSql, "", FieldCnt, RowCnt, values, 0, RecordCnt, NoMoreData, DebugMsg, 0, 0) = False Then
+          AddToInfoLabel(DebugMsg, -1, 8)
+          DisplayDebugMsg(DebugMsg, True)
           RestartErrorMsg = lg(28)
           Exit Function
         End If
-        DisplayDebugMsg(Err_Renamed, False)
-        If Pb = 0 Then
-          x_POS = "Transponder not found in ITT or in ELS database.!"
-          AddToRtb2(x_POS, Color.Red, False)
-          x_POS = using2S(lg(30), tTyp2, tSNr8)
-          AddToMiddleLabel(x_POS, 4000, False, Color.DarkViolet)
+        DisplayDebugMsg(DebugMsg, False)
+        If RecordCnt = 0 Then
+          MsgText = "Transponder not found in ITT or in ELS database.!"
+          AddToRtb2(MsgText, Color.Red, False)
+          MsgText = using2S(lg(30), tTyp2, tSNr8)
+          AddToMiddleLabel(MsgText, 4000, False, Color.DarkViolet)
           'return via event to domcom
           EventText = BuildEventString(129, tTyp2, tSNr8)
           GoTo SEND_EVENT_END
@@ -126,9 +124,9 @@ CHK_NEXT_STAMM:
           ' rc = -4 is the outcome this function treats as a successful write; the status thread
           ' logs the same value as no return data.
           If rc = -4 Then
-            x_POS = Help1 & ControlChars.CrLf & ControlChars.CrLf & lg(39) & ControlChars.CrLf & ControlChars.CrLf
-            x_POS = x_POS & "(" & lg(40) & ")"
-            AddToMiddleLabel(x_POS, 3000, False, Color.Black)
+            MsgText = Help1 & ControlChars.CrLf & ControlChars.CrLf & lg(39) & ControlChars.CrLf & ControlChars.CrLf
+            MsgText = MsgText & "(" & lg(40) & ")"
+            AddToMiddleLabel(MsgText, 3000, False, Color.Black)
             'return via event to domcom
             EventText = BuildEventString(224, tTyp2, tSNr8)
             GoTo SEND_EVENT_END
@@ -136,37 +134,37 @@ CHK_NEXT_STAMM:
         Next
 
         If rc = 2 Then
-          x_POS = Help1 & ControlChars.CrLf & ControlChars.CrLf & lg(36) & ControlChars.CrLf & lg(37)
-          AddToMiddleLabel(x_POS, 4000, False, Color.DarkViolet)
+          MsgText = Help1 & ControlChars.CrLf & ControlChars.CrLf & lg(36) & ControlChars.CrLf & lg(37)
+          AddToMiddleLabel(MsgText, 4000, False, Color.DarkViolet)
         Else
-          x_POS = Help1 & ControlChars.CrLf & ControlChars.CrLf & using1I(lg(38), rc)
-          AddToMiddleLabel(x_POS, 4000, False, Color.DarkViolet)
+          MsgText = Help1 & ControlChars.CrLf & ControlChars.CrLf & using1I(lg(38), rc)
+          AddToMiddleLabel(MsgText, 4000, False, Color.DarkViolet)
         End If
         ' Any other result leaves without writing the event file.
         Exit Function
       End If
     End If
-    rs = "quadalin.ITT_Stamms"
+    xTable = "quadalin.ITT_Stamms"
     Fields = "StammTyp,Name,Vorname,KartenNr,gesperrt,Gueltig_von,Gueltig_bis,ITT_ZZone,ITT_ST_T1,ITT_ST_T2"
     sSql = WhereStammNr(StammNr)
     ' Ten columns by default; one more Feld column when ReplaceNameInfoOnAccess > 0, which becomes
     ' values(1, 11).
-    i1 = 1 : i2 = 10
+    RowCnt = 1 : FieldCnt = 10
     If ReplaceNameInfoOnAccess > 0 Then
       Fields = Fields & ",Feld" & ReplaceNameInfoOnAccess
-      i2 += 1
+      FieldCnt += 1
     End If
-    ReDim values(i1, i2)
-    If Zz.ODBC_ReadXRowsXFields(rs, Fields, sSql, "", i2, i1, values, 0, Pb, dc, Err_Renamed, 0, 0) = False Then
-      AddToInfoLabel(Err_Renamed, -1, 8)
-      DisplayDebugMsg(Err_Renamed, True)
+    ReDim values(RowCnt, FieldCnt)
+    If OdbcCon.ODBC_ReadXRowsXFields(xTable, Fields, sSql, "", FieldCnt, RowCnt, values, 0, RecordCnt, NoMoreData, DebugMsg, 0, 0) = False Then
+      AddToInfoLabel(DebugMsg, -1, 8)
+      DisplayDebugMsg(DebugMsg, True)
       RestartErrorMsg = lg(28)
       Exit Function
     End If
-    DisplayDebugMsg(Err_Renamed, False)
-    If Pb = 0 Then
-      x_POS = using2I("COM# - StammNr: # no more found in ITT database.!", DEVICE_COM_B, StammNr)
-      AddToRtb2(x_POS, Color.Red, False)
+    DisplayDebugMsg(DebugMsg, False)
+    If RecordCnt = 0 Then
+      MsgText = using2I("COM# - StammNr: # no more found in ITT database.!", DEVICE_COM_B, StammNr)
+      AddToRtb2(MsgText, Color.Red, False)
       Exit Function
     End If
     Dim StammTyp As Byte
@@ -220,19 +218,19 @@ CHK_NEXT_STAMM:
       s1 = karte & ": " & s3
       Help1 = AddByCrLf(Help1, s1)
     End If
-    x_POS = Help1 & ControlChars.CrLf & ControlChars.CrLf & lg(41) & "..."
-    AddToMiddleLabel(x_POS, 4000, False, Color.Black)
+    MsgText = Help1 & ControlChars.CrLf & ControlChars.CrLf & lg(41) & "..."
+    AddToMiddleLabel(MsgText, 4000, False, Color.Black)
 
     Dim objTrsDb As New clsEls4DB
-    myCmd1 = objTrsDb.Build_TrsProgData(Trs1, False, Err_Renamed, Err_Flag, NotValid, ValidTo, IntData)
+    myCmd1 = objTrsDb.Build_TrsProgData(Trs1, False, DebugMsg, Err_Flag, NotValid, ValidTo, IntData)
     ' An empty data string counts as an error even when Err_Flag is not set.
     If Err_Flag OrElse myCmd1 = "" Then
-      AddToInfoLabel(Err_Renamed, -1, 8)
-      DisplayDebugMsg(Err_Renamed, True)
+      AddToInfoLabel(DebugMsg, -1, 8)
+      DisplayDebugMsg(DebugMsg, True)
       RestartErrorMsg = lg(42)
       Exit Function
     End If
-    DisplayDebugMsg(Err_Renamed, False)
+    DisplayDebugMsg(DebugMsg, False)
 
     ' Checks run in a fixed order: locked, then no time zone (0), then not valid, then 32 for any
     ' time, else the time-zone table. Result codes: 01 grant, 06 locked or not authorised, 08
@@ -251,14 +249,14 @@ CHK_NEXT_STAMM:
         AddToRtb2("Transponder authorised all time", Color.Blue, False)
         s3 = "01"
       Else
-        Logout_Flag = CheckAccessOk(xAentFeld, itt4db2.OdbcConITT, Err_Flag, Err_Renamed)
+        AccessOk = CheckAccessOk(xAentFeld, itt4db2.OdbcConITT, Err_Flag, DebugMsg)
         If Err_Flag Then
-          AddToInfoLabel(Err_Renamed, -1, 8)
-          DisplayDebugMsg(Err_Renamed, True)
+          AddToInfoLabel(DebugMsg, -1, 8)
+          DisplayDebugMsg(DebugMsg, True)
           RestartErrorMsg = lg(28)
           Exit Function
         End If
-        If Logout_Flag Then
+        If AccessOk Then
           AddToRtb2(using1I("Timezone: # is valid at time", xAentFeld), Color.Blue, False)
           s3 = "01"
         Else
@@ -269,13 +267,13 @@ CHK_NEXT_STAMM:
       ' A refusal here writes only the handling action; no authorisation data is written and no
       ' event is sent.
       If s3 <> "01" Then
-        x_POS = Help1 & ControlChars.CrLf & ControlChars.CrLf & lg(78) & ControlChars.CrLf
+        MsgText = Help1 & ControlChars.CrLf & ControlChars.CrLf & lg(78) & ControlChars.CrLf
         Select Case s3
-          Case "08" : x_POS = x_POS & lg(34)
-          Case "09" : x_POS = x_POS & lg(35)
-          Case Else : x_POS = x_POS & lg(33)
+          Case "08" : MsgText = MsgText & lg(34)
+          Case "09" : MsgText = MsgText & lg(35)
+          Case Else : MsgText = MsgText & lg(33)
         End Select
-        AddToMiddleLabel(x_POS, 4000, False, Color.BlueViolet)
+        AddToMiddleLabel(MsgText, 4000, False, Color.BlueViolet)
         ' Handling action is the 2-character code followed by type and serial, written from
         ' address 6.
         s3 = s3 & tTyp2 & tSNr8 'cmd1("2")
@@ -289,31 +287,31 @@ CHK_NEXT_STAMM:
       End If
     End If
 
-    rs = "quadalin.TrsProgData"
+    xTable = "quadalin.TrsProgData"
     Fields = "ProgRequired,ProgIncomplete,IntData"
     sSql = WhereStammNr(StammNr)
-    i1 = 1 : i2 = 3
-    ReDim values(i1, i2)
-    If Zz.ODBC_ReadXRowsXFields(rs, Fields, sSql, "", i2, i1, values, 0, Pb, dc, Err_Renamed, 0, 0) = False Then
-      AddToInfoLabel(Err_Renamed, -1, 8)
-      DisplayDebugMsg(Err_Renamed, True)
+    RowCnt = 1 : FieldCnt = 3
+    ReDim values(RowCnt, FieldCnt)
+    If OdbcCon.ODBC_ReadXRowsXFields(xTable, Fields, sSql, "", FieldCnt, RowCnt, values, 0, RecordCnt, NoMoreData, DebugMsg, 0, 0) = False Then
+      AddToInfoLabel(DebugMsg, -1, 8)
+      DisplayDebugMsg(DebugMsg, True)
       RestartErrorMsg = lg(28)
       Exit Function
     End If
-    DisplayDebugMsg(Err_Renamed, False)
-    If Pb = 0 Then
-      x_POS = using2I("COM# - StammNr: # - TrsProgData not found in ITT database.!", DEVICE_COM_B, StammNr)
-      AddToRtb2(x_POS, Color.Red, True)
+    DisplayDebugMsg(DebugMsg, False)
+    If RecordCnt = 0 Then
+      MsgText = using2I("COM# - StammNr: # - TrsProgData not found in ITT database.!", DEVICE_COM_B, StammNr)
+      AddToRtb2(MsgText, Color.Red, True)
       ' Stops after a second miss or without an ELS connection; otherwise the GoTo below would
       ' repeat.
       If Flg_2 OrElse ElsConOk = False Then
         xWait2 = 1000
-        x_POS = lg(42)
-        AddToMiddleLabel(x_POS, 4000, False, Color.DarkViolet)
+        MsgText = lg(42)
+        AddToMiddleLabel(MsgText, 4000, False, Color.DarkViolet)
         Exit Function
       End If
-      x_POS = "Trying to query neccessary data from ELS database..."
-      AddToRtb2(x_POS, Color.Red, False)
+      MsgText = "Trying to query neccessary data from ELS database..."
+      AddToRtb2(MsgText, Color.Red, False)
       StammNr = 0
       GoTo CHK_NEXT_STAMM
     End If
@@ -324,8 +322,8 @@ CHK_NEXT_STAMM:
     Flg_2 = (Flg_1 OrElse ProgRequired = False OrElse objPwdOk = False)
     If Flg_2 = False Then Flg_2 = DO_WRITEALLBLOCKS
     If Flg_2 Then
-      x_POS = Help1 & ControlChars.CrLf & ControlChars.CrLf & lg(41) & "..."
-      AddToMiddleLabel(x_POS, 4000, True, Color.Black)
+      MsgText = Help1 & ControlChars.CrLf & ControlChars.CrLf & lg(41) & "..."
+      AddToMiddleLabel(MsgText, 4000, True, Color.Black)
       ' The stored IntData column is appended to the built authorisation data.
       s3 = myCmd1 & values(1, 3)
       domcom.Set_EpromAddr(224, -1) 'startaddress "Teilnehmerberechtigungen"
@@ -361,21 +359,21 @@ CHK_NEXT_STAMM:
     ' Any failed write skips the access check and database updates and ends with event 158.
     If rc <> -4 Then
       If rc = 2 Then
-        x_POS = Help1 & ControlChars.CrLf & ControlChars.CrLf & lg(36) & ControlChars.CrLf & lg(37)
-        AddToMiddleLabel(x_POS, 4000, False, Color.DarkViolet)
+        MsgText = Help1 & ControlChars.CrLf & ControlChars.CrLf & lg(36) & ControlChars.CrLf & lg(37)
+        AddToMiddleLabel(MsgText, 4000, False, Color.DarkViolet)
       Else
-        x_POS = Help1 & ControlChars.CrLf & ControlChars.CrLf & using1I(lg(38), rc)
-        AddToMiddleLabel(x_POS, 4000, False, Color.DarkViolet)
+        MsgText = Help1 & ControlChars.CrLf & ControlChars.CrLf & using1I(lg(38), rc)
+        AddToMiddleLabel(MsgText, 4000, False, Color.DarkViolet)
       End If
       GoTo TRS_HANDLE_OUT
     End If
     If IntData = 0 Then
-      x_POS = Help1 & ControlChars.CrLf & ControlChars.CrLf & lg(44)
-      AddToMiddleLabel(x_POS, 3000, False, Color.Black)
+      MsgText = Help1 & ControlChars.CrLf & ControlChars.CrLf & lg(44)
+      AddToMiddleLabel(MsgText, 3000, False, Color.Black)
     Else
-      x_POS = Help1 & ControlChars.CrLf & ControlChars.CrLf & lg(80)
-      x_POS = AddByCrLf(x_POS, lg(81))
-      AddToMiddleLabel(x_POS, 3000, False, Color.DarkViolet)
+      MsgText = Help1 & ControlChars.CrLf & ControlChars.CrLf & lg(80)
+      MsgText = AddByCrLf(MsgText, lg(81))
+      AddToMiddleLabel(MsgText, 3000, False, Color.DarkViolet)
       xWait2 = 600
     End If
     ' Monday is 1 and Sunday 7, matching lg(45) to lg(51).
@@ -391,8 +389,8 @@ CHK_NEXT_STAMM:
       Case Else : DayText = "<?>."
     End Select
     DayText = DayText & " " & DateDbToGr(Mid(ValidTo, 1, 10))
-    x_POS = using2S(lg(52) & ": " & lg(53), DayText, Mid(ValidTo, 12, 5))
-    AddToInfoLabel(x_POS, 3000, 24)
+    MsgText = using2S(lg(52) & ": " & lg(53), DayText, Mid(ValidTo, 12, 5))
+    AddToInfoLabel(MsgText, 3000, 24)
     ' Checks already passed before the write, so only the grant code is needed.
     If CurrentlyValid Then
       s3 = "01"
@@ -409,14 +407,14 @@ CHK_NEXT_STAMM:
       AddToRtb2("Transponder authorised all time", Color.Blue, False)
       s3 = "01"
     Else
-      Logout_Flag = CheckAccessOk(xAentFeld, itt4db2.OdbcConITT, Err_Flag, Err_Renamed)
+      AccessOk = CheckAccessOk(xAentFeld, itt4db2.OdbcConITT, Err_Flag, DebugMsg)
       If Err_Flag Then
-        AddToInfoLabel(Err_Renamed, -1, 8)
-        DisplayDebugMsg(Err_Renamed, True)
+        AddToInfoLabel(DebugMsg, -1, 8)
+        DisplayDebugMsg(DebugMsg, True)
         RestartErrorMsg = lg(28)
         Exit Function
       End If
-      If Logout_Flag Then
+      If AccessOk Then
         AddToRtb2(using1I("Timezone: # is valid at time", xAentFeld), Color.Blue, False)
         s3 = "01"
       Else
@@ -433,26 +431,26 @@ CHK_NEXT_STAMM:
     ' ProgRequired is cleared only after a full write was chosen.
     If Flg_2 Then
       sSql = "update quadalin.TrsProgData set ProgRequired=0 where StammNr=" & StammNr
-      If Zz.ODBC_ExecUpdateStatement("quadalin.TrsProgData", sSql, 0, UpdFlag, True, Err_Renamed) = False Then
-        AddToInfoLabel(Err_Renamed, -1, 8)
-        DisplayDebugMsg(Err_Renamed, True)
+      If OdbcCon.ODBC_ExecUpdateStatement("quadalin.TrsProgData", sSql, 0, UpdFlag, True, DebugMsg) = False Then
+        AddToInfoLabel(DebugMsg, -1, 8)
+        DisplayDebugMsg(DebugMsg, True)
         RestartErrorMsg = lg(43)
         Exit Function
       End If
     End If
     ' ITT_ST_T1 gets the current time and ITT_ST_T2 the validity end just written.
-    s3 = "UpdateT1T2=1,ITT_ST_T1=now(*),ITT_ST_T2=" & Zz.Convert_DateTime(ValidTo)
+    s3 = "UpdateT1T2=1,ITT_ST_T1=now(*),ITT_ST_T2=" & OdbcCon.Convert_DateTime(ValidTo)
     sSql = "update quadalin.ITT_Stamms set " & s3 & " where StammNr=" & StammNr
-    If Zz.ODBC_ExecUpdateStatement("quadalin.ITT_Stamms", sSql, 0, UpdFlag, True, Err_Renamed) = False Then
-      AddToInfoLabel(Err_Renamed, -1, 8)
-      DisplayDebugMsg(Err_Renamed, True)
+    If OdbcCon.ODBC_ExecUpdateStatement("quadalin.ITT_Stamms", sSql, 0, UpdFlag, True, DebugMsg) = False Then
+      AddToInfoLabel(DebugMsg, -1, 8)
+      DisplayDebugMsg(DebugMsg, True)
       RestartErrorMsg = lg(43)
       Exit Function
     End If
     UpdateTrsProgDates = True
 
 TRS_HANDLE_OUT:
-    Zz = Nothing
+    OdbcCon = Nothing
     ' Success reports event 157 with "FF" and the validity end as an 8-character date-time string.
     If rc = -4 Then
       'Trs Auth Ok, prepare devcom database transfer
@@ -468,9 +466,7 @@ SEND_EVENT_END:
     ' Same file the status thread writes; ComStatusPolling2 postpones restarts while it is 20000
     ' bytes or larger.
     If EventMode Then
-      Dim tempdata As String
-      tempdata = StringToHex2x(EventText, False)
-      WriteDatFile(AppDir & "temp-event.dat", tempdata)
+      WriteDatFile(AppDir & "temp-event.dat", StringToHex2x(EventText, False))
       TempEventDataExists = True
     End If
   End Function
@@ -483,7 +479,7 @@ STAT_THREAD_LOOP:
     ' Cleared at ComStatusPolling_70 on every path, so it is True only while the device is
     ' queried.
     ComStatusPolling2Active = True
-    Dim StatusInfo As String = "", cfErr As String = "", EventData As String = ""
+    Dim StatusInfo As String = "", cfErr As String = ""
     Dim rc As Integer = 0
     If True Then
       rc = domcom.Send_Command(DeviceTyp, DeviceSNr, "R", -1, 0, 500, 0, False, False, False, False, False, StatusInfo)
@@ -538,8 +534,7 @@ STAT_THREAD_LOOP:
     HandleEventDataActive = True
     HandleEventData(StatusInfo)
     HandleEventDataActive = False
-    EventData = StringToHex2x(StatusInfo, False)
-    WriteDatFile(AppDir & "temp-event.dat", EventData)
+    WriteDatFile(AppDir & "temp-event.dat", StringToHex2x(StatusInfo, False))
     TempEventDataExists = True
 
     StatusTimer2(500, 1)
@@ -567,9 +562,9 @@ ThreadErr:
     ' Rearmed first so that every early exit below still leaves the timer running.
     StatusTimer2(2000, 1)			'does reinstall the statusTimer
 
-    Dim TransponderData As String
-    TransponderData = AppDir & "temp-event.dat"
-    If FileExists(TransponderData, False) AndAlso FileLen(TransponderData) >= 20000 Then
+    Dim EventFile As String
+    EventFile = AppDir & "temp-event.dat"
+    If FileExists(EventFile, False) AndAlso FileLen(EventFile) >= 20000 Then
       'during this time itt is moving associated transponder data over; do not cancel the thread
       StatusTimer2(ALIVE_INTERVAL_5, 1)
       Exit Sub

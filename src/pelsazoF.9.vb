@@ -12,22 +12,22 @@ Partial Public Class pelsazoF
     Inherits System.Windows.Forms.Form
 
     Protected Sub ComStatusThread()
-        Dim u As Integer
+        Dim rc As Integer
         Dim ITT_Retinfo As String
         Dim errstring As String
         Dim command As String
         Dim LastSendFailedTimediff As String
-        Dim device_err As Integer
+        Dim CmdParam As Integer
         Dim CounterLastStat As Integer
         Dim tempstr As String
         Dim prio_disp As Boolean
         Dim async_queue As Boolean
         Dim VZNr As Integer
-        Dim Status1 As Integer
+        Dim TimeoutMs As Integer
         Dim Status2 As Integer
         Dim RecvStat1 As Integer
         Dim RecvStat2 As Integer
-        Dim sendok As Boolean
+        Dim WaitRequired As Boolean
 
         On Error GoTo ComStatusThread_Error
 
@@ -35,7 +35,7 @@ Partial Public Class pelsazoF
             LastSendFailedTimediff = ""
             ITT_Retinfo = ""
             CounterLastStat = 0
-            sendok = False
+            WaitRequired = False
             CheckForMsg = 0
             If LastSendFailedData <> "" Then
                 If LastSendFlag = 0 Then
@@ -54,23 +54,23 @@ Partial Public Class pelsazoF
                     LastSendFailedTimediff = TimeDiff16(LastSendFailedTime)
                 End If
                 If LastSendFlag = 0 Or LastSendFlag = 2 Or LastSendFlag = 4 Then
-                    If Not SendPSrvEventData(6, DeviceTypSNr5 & LastSendFailedTimediff, sendok) Then
+                    If Not SendPSrvEventData(6, DeviceTypSNr5 & LastSendFailedTimediff, WaitRequired) Then
                         StatusTimer(8000, 1)
-                        GoTo c123
+                        GoTo NextCycle
                     End If
-                    If sendok Then
+                    If WaitRequired Then
                         StatusTimer(ALIVE_INTERVAL_5, 1)
-                        GoTo c123
+                        GoTo NextCycle
                     End If
                 End If
                 If LastSendFlag = 0 Then LastSendFailedTimediff = ""
-                If Not SendPSrvEventData(LastSendFlag, LastSendFailedData & LastSendFailedTimediff, sendok) Then
+                If Not SendPSrvEventData(LastSendFlag, LastSendFailedData & LastSendFailedTimediff, WaitRequired) Then
                     StatusTimer(8000, 1)
-                    GoTo c123
+                    GoTo NextCycle
                 End If
-                If sendok Then
+                If WaitRequired Then
                     StatusTimer(ALIVE_INTERVAL_5, 1)
-                    GoTo c123
+                    GoTo NextCycle
                 End If
                 LastSendFailedData = ""
                 LastSendFailedTime = ""
@@ -78,24 +78,24 @@ Partial Public Class pelsazoF
             prio_disp = False
             async_queue = False
             VZNr = 0
-            Status1 = 500
+            TimeoutMs = 500
             Status2 = 0
             command = "R"
-            device_err = -1
+            CmdParam = -1
             Do
-                u = domcom.Send_Command(DeviceTyp, DeviceSNr, command, device_err, VZNr, Status1, Status2, False, prio_disp, False, False, False, ITT_Retinfo)
-                If u = 0 Then
+                rc = domcom.Send_Command(DeviceTyp, DeviceSNr, command, CmdParam, VZNr, TimeoutMs, Status2, False, prio_disp, False, False, False, ITT_Retinfo)
+                If rc = 0 Then
                     Exit Do
                 End If
-                Select Case u
+                Select Case rc
                     Case -8 : errstring = "Message Error"
                     Case -5 : errstring = "TimeOut"
                     Case -4 : errstring = "Got no Return Data"
                     Case -3 : errstring = "Error in Answer (Dialog-2)"
                     Case -2 : errstring = "TimeOut (Dialog-2)"
-                    Case Else : errstring = "Other Error: " & u
+                    Case Else : errstring = "Other Error: " & rc
                 End Select
-                AddToRtb2("comTimer - Cmd: StatusRequest failed with rc=" & u & " - " & errstring, Color.DarkViolet, False)
+                AddToRtb2("comTimer - Cmd: StatusRequest failed with rc=" & rc & " - " & errstring, Color.DarkViolet, False)
                 If ITT_Retinfo <> "" And ITT_Retinfo <> "[0]" Then
                     AddToRtb2("(RetInfo: " & ITT_Retinfo & ")", Color.DarkViolet, False)
                 End If
@@ -103,7 +103,7 @@ Partial Public Class pelsazoF
                 If CounterLastStat >= 2 Then Exit Do
                 System.Threading.Thread.Sleep(1000)
             Loop
-            If u = 0 Then
+            If rc = 0 Then
                 RecvStat1 = valHexStrB(Mid(ITT_Retinfo, 1, 2))
                 RecvStat2 = valHexStrB(Mid(ITT_Retinfo, 9, 2))
                 If (RecvStat2 And &H80) > 0 Or TempEventDataExists Then CheckForMsg = 2
@@ -115,7 +115,7 @@ Partial Public Class pelsazoF
                     DeviceConDone = True
                     DeviceConOk = True
                     tempstr = DeviceTypSNr5
-                    If Not SendPSrvEventData(3, tempstr, sendok) Then
+                    If Not SendPSrvEventData(3, tempstr, WaitRequired) Then
                         LastSendFlag = 3
                         LastSendFailedData = tempstr
                         LastSendFailedTime = TimeString
@@ -126,11 +126,11 @@ Partial Public Class pelsazoF
                 If LastSendFailedData <> "" Then
                     DoEventCmdAnyway = True
                     StatusTimer(ALIVE_INTERVAL_5, 1)
-                    GoTo c123
+                    GoTo NextCycle
                 End If
                 If RecvStat1 <> LastStat1 Or (RecvStat2 And &HF) <> LastStat2 Then
                     tempstr = DeviceTypSNr5 & Chr(RecvStat1) & Chr(RecvStat2 And &HF)
-                    If Not SendPSrvEventData(5, tempstr, sendok) Then
+                    If Not SendPSrvEventData(5, tempstr, WaitRequired) Then
                         LastSendFlag = 5
                         LastSendFailedData = tempstr
                         LastSendFailedTime = TimeString
@@ -138,10 +138,10 @@ Partial Public Class pelsazoF
                     LastStat1 = RecvStat1
                     LastStat2 = RecvStat2 And &HF
                 End If
-                If LastSendFailedData <> "" Or sendok Then
+                If LastSendFailedData <> "" Or WaitRequired Then
                     DoEventCmdAnyway = True
                     StatusTimer(ALIVE_INTERVAL_5, 1)
-                    GoTo c123
+                    GoTo NextCycle
                 End If
                 If CheckForMsg > 0 Then
                     Dim eventfile_name As String = AppDir & "temp-event.dat"
@@ -162,7 +162,7 @@ Partial Public Class pelsazoF
                     End If
                     If cmdbuflen > 0 Then
                         ITT_Retinfo = Hex2StringToString(Mid(TempEventDataHex, 1, MinI(160, cmdbuflen)))
-                        u = 0
+                        rc = 0
                         If cmdbuflen <= 160 Then
                             TempEventDataHex = ""
                         Else
@@ -174,9 +174,9 @@ Partial Public Class pelsazoF
                             FullEventBlockReceivedTick = Get_TickCount()
                         End If
                         command = "V"
-                        u = domcom.Send_Command(DeviceTyp, DeviceSNr, command, -1, VZNr, Status1, Status2, async_queue, prio_disp, False, False, False, ITT_Retinfo)
+                        rc = domcom.Send_Command(DeviceTyp, DeviceSNr, command, -1, VZNr, TimeoutMs, Status2, async_queue, prio_disp, False, False, False, ITT_Retinfo)
                     End If
-                    If u = 0 Then
+                    If rc = 0 Then
                         If ITT_Retinfo <> "" Then
                             If cmdbuflen = 0 Then
                                 HandleEventDataActive = True
@@ -184,7 +184,7 @@ Partial Public Class pelsazoF
                                 HandleEventDataActive = False
                             End If
                             tempstr = DeviceTypSNr5 & ITT_Retinfo
-                            If Not SendPSrvEventData(0, tempstr, sendok) Then
+                            If Not SendPSrvEventData(0, tempstr, WaitRequired) Then
                                 LastSendFlag = 0
                                 LastSendFailedData = tempstr
                                 LastSendFailedTime = TimeString
@@ -192,17 +192,17 @@ Partial Public Class pelsazoF
                         End If
                     End If
                 Else
-                    u = -4
+                    rc = -4
                 End If
-                If LastSendFailedData <> "" Or sendok Then
+                If LastSendFailedData <> "" Or WaitRequired Then
                     DoEventCmdAnyway = True
                     StatusTimer(ALIVE_INTERVAL_5, 1)
-                    GoTo c123
+                    GoTo NextCycle
                 End If
-                If u = 0 And Len(ITT_Retinfo) = 80 Then
+                If rc = 0 And Len(ITT_Retinfo) = 80 Then
                     StatusTimer(200, 1)
                     DoEventCmdAnyway = True
-                ElseIf u = 0 Or u = -4 Then
+                ElseIf rc = 0 Or rc = -4 Then
                     StatusTimer(500, 1)
                     DoEventCmdAnyway = False
                 Else
@@ -215,7 +215,7 @@ Partial Public Class pelsazoF
                     DeviceConDone = True
                     DeviceConOk = False
                     tempstr = DeviceTypSNr5
-                    If Not SendPSrvEventData(1, tempstr, sendok) Then
+                    If Not SendPSrvEventData(1, tempstr, WaitRequired) Then
                         LastSendFlag = 1
                         LastSendFailedData = tempstr
                         LastSendFailedTime = TimeString
@@ -226,7 +226,7 @@ Partial Public Class pelsazoF
                 DoEventCmdAnyway = True
                 StatusTimer(ALIVE_INTERVAL_5, 1)
             End If
-c123:
+NextCycle:
             comTimerActive = False
 
             RestartComStatusThread = False
@@ -311,7 +311,7 @@ ComStatusThread_Error:
         Dim DataLen As Integer
         Dim byt As Integer
         Dim errstring As String
-        Dim val_int As Integer
+        Dim errNr As Integer
         Dim val_byte As Byte
         Dim HexData As String
         Dim idx1 As Integer
@@ -413,24 +413,24 @@ ComStatusThread_Error:
                 AddToRtb2("Date/time (DB) = " & TempTimeString, Color.Green, False)
                 On Error Resume Next
                 tdate = CDate(TempTimeString)
-                val_int = Err.Number
+                errNr = Err.Number
                 On Error GoTo 0
-                If val_int <> 0 Then
+                If errNr <> 0 Then
                     AddToRtb2("Error converting date/time.!", Color.DarkViolet, False)
                     GoTo fertig
                 End If
                 On Error Resume Next
                 Today = tdate
-                val_int = Err.Number
+                errNr = Err.Number
                 strtemp = Err.Description
-                If val_int = 0 Then
+                If errNr = 0 Then
                     TimeOfDay = tdate
-                    val_int = Err.Number
+                    errNr = Err.Number
                     strtemp = Err.Description
                 End If
                 On Error GoTo 0
-                If val_int <> 0 Then
-                    AddToRtb2(Using2S("Error: # (#) while setting date/time.!", val_int, strtemp), Color.DarkViolet, False)
+                If errNr <> 0 Then
+                    AddToRtb2(Using2S("Error: # (#) while setting date/time.!", errNr, strtemp), Color.DarkViolet, False)
                     GoTo fertig
                 End If
                 AddToRtb2("Date/time (GR) = " & Now.ToString, Color.Blue, False)
