@@ -3,7 +3,7 @@ Imports System.Reflection
 Imports PELSAZO.Tests.ConfigClient
 
 ''' <summary>
-''' Configuration over UDP 19021 and TCP 19000 (issue 5), through the running form's listeners
+''' Configuration over UDP 19021 and TCP 19000, through the running form's listeners
 ''' with real sockets. Every test leaves the program unconfigured, as it found it.
 ''' </summary>
 <Collection("program")>

@@ -3,7 +3,7 @@ Imports System.Net.Sockets
 Imports System.Security.Cryptography
 
 ''' <summary>
-''' A host on UDP 10002, built from the notes (network-device.md 1.3), not from the program's code:
+''' A host on UDP 10002, written apart from the program's code:
 ''' the device frame, its scramble keyed by the configured device, the 1_15 AES blocks around it,
 ''' and the answer read back the same way.
 ''' </summary>

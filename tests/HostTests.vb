@@ -2,7 +2,7 @@ Imports System.Data.Odbc
 Imports System.IO
 
 ''' <summary>
-''' Host commands over UDP 10002 (issue 6), sent as a host sends them (HostClient): the relay to the
+''' Host commands over UDP 10002, sent as a host sends them (HostClient): the relay to the
 ''' device, the program's own answers to 0 and 3, and the copies of K, L and P8 into the ITT
 ''' database and of D into the PC clock on their way to the device.
 ''' </summary>

@@ -1,4 +1,4 @@
-''' <summary>The start through MainInit and the form's own start (issue: the program starts).</summary>
+''' <summary>The start through MainInit and the form's own start.</summary>
 <Collection("program")>
 Public Class StartTests
     Private ReadOnly P As ProgramFixture

@@ -3,7 +3,7 @@ Imports System.IO
 Imports System.Reflection
 
 ''' <summary>
-''' ELS to ITT synchronisation (issue 8): the passes of clsEls4DB called as Timer2 and the event
+''' ELS to ITT synchronisation: the passes of clsEls4DB called as Timer2 and the event
 ''' handling call them, against the ELS stand-in database (shipped rows, demo licence) and the ITT
 ''' database. Each test runs inside a Sync, which puts both databases, the globals the passes set
 ''' and els4db1 back as they were. The licence check stays in force: its tests are its refusals,

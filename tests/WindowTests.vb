@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Reflection
 
 ''' <summary>
-''' The windows (issue: the windows): the language dialog, the touchscreen's language flags, the
+''' The windows: the language dialog, the touchscreen's language flags, the
 ''' debug window's log panes and status panels, and the rule that closing waits for the start.
 ''' </summary>
 <Collection("program")>
@@ -215,10 +215,11 @@ Public Class WindowProcessTests
         For Each f As String In Directory.GetFiles(bin)
             If Not {".log", ".ini", ".dat"}.Contains(Path.GetExtension(f)) Then File.Copy(f, Path.Combine(Dir, Path.GetFileName(f)))
         Next
-        Do Until File.Exists(Path.Combine(bin, "src", "pelsazo.ini"))
-            bin = Path.GetDirectoryName(bin)
+        Dim repo As String = bin
+        Do Until File.Exists(Path.Combine(repo, "src", "pelsazo.ini"))
+            repo = Path.GetDirectoryName(repo)
         Loop
-        File.Copy(Path.Combine(bin, "src", "pelsazo.ini"), Path.Combine(Dir, "pelsazo.ini"))
+        File.Copy(Path.Combine(repo, "src", "pelsazo.ini"), Path.Combine(Dir, "pelsazo.ini"))
     End Sub
 
     Private Function Start(ByVal exe As String, ByVal args As String, Optional ByVal output As Boolean = False) As Process
