@@ -25,7 +25,6 @@ Module ENUMWIN1
 		Dim l As Integer
 		Dim sString As String
 		Dim i As Integer
-		Dim pos As Integer
 		Dim Clen As Integer
 		
 		l = GetWindowTextLength(hwnd)

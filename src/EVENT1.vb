@@ -40,7 +40,7 @@ Module EVENT1
   Function BuildEventString(ByVal EreignisNr As Byte, ByVal trspndrTyp2 As String, ByVal trspndrSNr8 As String) As String
     Dim au As Byte(), AU10 As Microsoft.VisualBasic.Compatibility.VB6.FixedLengthString
     Dim tt As String, dd As Integer, mm As Integer, yy As Integer, t As String, hh As Integer, nn As Integer, ss As Integer
-    Dim s As Integer, i As Integer
+    Dim i As Integer
     '
     ReDim au(10)
     AU10 = New Microsoft.VisualBasic.Compatibility.VB6.FixedLengthString(10)

@@ -46,7 +46,7 @@ Module FUNCTIONS1
     Function TagDatumZeit(Optional ByVal DoFullTime As Boolean = False) As String
       Static tg(0 To 7) As String
       Static LG_PG As Integer
-      Dim w As Integer, i As Integer
+      Dim w As Integer
       ' The weekday names are reloaded only when xLG_PG differs from the cached value, which
       ' starts at 0.
       If LG_PG <> xLG_PG Then

@@ -2,14 +2,8 @@ Imports System
 Imports System.IO.Ports
 Imports System.ComponentModel
 Imports System.Net.Sockets
-Imports sktcp4				'Bibliothek skwsock4.dll
-Imports sktcp4.sktcpdll
-Imports sktcp4.skwsock4
 Imports skctrl4				'Bibliothek skctrl4.dll
-Imports skctrl4.skctrldll
-Imports skctrl4.skwcomm4
 Imports domcom4				'Bibliothek domcom4.dll
-Imports domcom4.domcomdll
 Imports GenTrsData			'Bibliothek GenTrsData.dll
 Imports System.Data.SqlClient
 Partial Public Class pelsazoF

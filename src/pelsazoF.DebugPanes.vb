@@ -2,8 +2,6 @@ Option Compare Text
 
 Imports PELSAZO.PELSAZO1
 Imports PELSAZO.GlobalFuncs
-Imports skwcomm4.serial
-Imports domcom4.globals
 Imports skwsock4.winsock
 
 Partial Public Class pelsazoF

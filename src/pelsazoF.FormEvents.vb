@@ -7,16 +7,6 @@ Imports Microsoft.VisualBasic.Compatibility
 
 Imports skwsock4
 
-Imports GenTrsData.AES
-Imports GenTrsData.NF
-Imports GenTrsData.IPF
-Imports GenTrsData.mFAT
-Imports GenTrsData.cFAT
-Imports GenTrsData.domcom
-Imports GenTrsData.FUNCTIONS1
-Imports GenTrsData.PELSAZO1
-Imports GenTrsData.CONSTS1
-
 Partial Public Class pelsazoF
     Inherits System.Windows.Forms.Form
 

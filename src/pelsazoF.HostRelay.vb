@@ -3,9 +3,7 @@ Option Explicit On
 
 Imports Microsoft.VisualBasic.Compatibility
 Imports VB = Microsoft.VisualBasic
-Imports SKCtrl4.Cryptography
 Imports System.Threading
-Imports SKCtrl4.skBasic
 Imports skwsock4
 
 

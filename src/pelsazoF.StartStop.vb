@@ -5,10 +5,6 @@ Imports skwcomm4
 Imports skwsock4
 Imports System.Net.Sockets
 
-Imports ENCRYPTION1                         ' AES
-Imports FUNCTIONS1
-Imports IpFormatFilter1
-Imports USINGX
 
 Partial Public Class pelsazoF
   Inherits System.Windows.Forms.Form

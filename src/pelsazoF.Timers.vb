@@ -1,20 +1,6 @@
 Imports System.Resources
 Imports System.Net
 
-Imports domcom4.domcom4AES
-Imports domcom4.domcom4Const
-Imports domcom4.domcom4Lib
-
-Imports GenTrsData.GenTrs1
-
-Imports skctrl4.skctrl4Forms
-Imports skctrl4.skctrl4Lib
-Imports skctrl4.skctrl4Procedures
-
-Imports skwcomm4.skwcomm4Lib
-
-Imports skwsock4.skwsock4Lib
-
 Imports PELSAZO.PELSAZO1
 Imports PELSAZO.FUNCTIONS1
 Imports PELSAZO.DATABASE1

@@ -1,16 +1,6 @@
 Imports Microsoft.VisualBasic
 Imports System.Threading
 Imports System.Data.Odbc
-Imports skwsock4.modSockServer4
-Imports skwcomm4.modSerServer4
-Imports skwcomm4.clsDfbAsync4
-Imports skwcomm4.FUNCTIONS1
-Imports skwcomm4.DATABASE1
-Imports domcom4.PARAMS1
-Imports domcom4.modDOMCOM4
-Imports GenTrsData.BASIC_CONSTANTS
-Imports GenTrsData.EVENT1
-Imports GenTrsData.UNION_STRUCTS
 
 Partial Public Class pelsazoF
   Inherits System.Windows.Forms.Form
