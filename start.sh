@@ -50,6 +50,7 @@ if [ -z "${DISPLAY:-}" ]; then
     pgrep -f "Xvfb :99" >/dev/null || { Xvfb :99 -screen 0 1280x1024x24 >/dev/null 2>&1 & sleep 1; }
 fi
 
+export MONO_IOMAP=all
 export "XCOMM_PORT${COMA:-1}=$RUN/comA" "XCOMM_PORT${COMB:-2}=$RUN/comB"
 cd "$RUN"
 exec mono "$RUN/pelsazo.exe" "$@"
