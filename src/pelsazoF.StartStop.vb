@@ -5,7 +5,6 @@ Imports skwcomm4
 Imports skwsock4
 Imports System.Net.Sockets
 
-
 Partial Public Class pelsazoF
   Inherits System.Windows.Forms.Form
 
